@@ -783,7 +783,7 @@ Partial Class OP_PrintConsolidateBill
                 ' "inline" asks the browser to display the PDF instead of saving it.
                 Response.AddHeader("content-disposition", "inline;filename=" & fileName)
 
-                Response.Write(Pdfgen.GeneratePdfDocument(True))
+                Response.BinaryWrite(Pdfgen.GeneratePdfDocument(True))
 
                 Dim tmessage As String
                 tmessage = Pdfgen.ErrorString

@@ -596,7 +596,7 @@ Partial Class OP_PrintConsolidateBill
                 Dim fileName As String = "RES_" & System.DateTime.Now.ToString("dd_MM_yy_HH_mm_ss") + ".pdf"
                 Response.ContentType = "application/pdf"
                 Response.AddHeader("content-disposition", "inline;filename=" & fileName)
-                Response.Write(oPDFGenerator.GeneratePdfDocument(True))
+                Response.BinaryWrite(oPDFGenerator.GeneratePdfDocument(True))
                 Dim Errmsg As String = oPDFGenerator.ErrorString
                 ' The full HTML is logged with the error so the failing input can be rendered
                 ' again. The response body has already been written by this point.

@@ -152,7 +152,7 @@ Partial Public Class OP_PrintConsolidateBill
                     Dim Filename As String = "RES_" & System.DateTime.Now.ToString("dd_MM_yy_HH_mm_ss") & ".pdf"
                     Response.ContentType = "application/pdf"
                     Response.AddHeader("content-disposition", "inline;filename=" & Filename)
-                    Response.Write(mypdfgenerator.GeneratePdfDocument(True))
+                    Response.BinaryWrite(mypdfgenerator.GeneratePdfDocument(True))
 
                     ' ErrorString is checked only after the output is written, so a generation
                     ' error is only logged, together with the full HTML that was rendered.

@@ -1,7 +1,7 @@
 Imports System.IO
 Imports System.Text
-Imports Cylaza.Sysatro.CAS.Domain
-Imports Cylaza.Sysatro.PdfGenerator
+Imports Cylaza.Mediware.CAS.Domain
+Imports Cylaza.Mediware.PdfGenerator
 
 Partial Class OP_PrintConsolidateBill
     Inherits System.Web.UI.Page
@@ -1060,7 +1060,7 @@ Partial Class OP_PrintConsolidateBill
                 Response.ContentType = "application/pdf"
                 ' The inline disposition has the browser show the PDF rather than save it.
                 Response.AddHeader("content-disposition", "inline;filename=" & strFileName)
-                Response.Write(generator.GeneratePdfDocument(True))
+                Response.BinaryWrite(generator.GeneratePdfDocument(True))
                 stringbuilderError = generator.ErrorString
 
                 ' When the generator reports an error, the filled HTML is logged alongside it.

@@ -345,7 +345,7 @@ Partial Class OP_PrintConsolidateBill
                 Dim pdfFilename As String = "RES_" & DateTime.Now.ToString("dd_MM_yy_HH_mm_ss") & ".pdf"
                 Response.ContentType = "application/pdf"
                 Response.AddHeader("content-disposition", "inline;filename=" + pdfFilename)
-                Response.Write(objSys.GeneratePdfDocument(True))
+                Response.BinaryWrite(objSys.GeneratePdfDocument(True))
                 Dim errStr As String = objSys.ErrorString
                 ' The error string is read after the PDF output has been written to the response.
                 ' When it is set, the full filled HTML, patient details included, goes to the log

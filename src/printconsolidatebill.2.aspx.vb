@@ -362,7 +362,7 @@ Partial Class OP_PrintConsolidateBill
                 Response.ContentType = "application/pdf"
                 Response.AddHeader("content-disposition", "inline;filename=" + OutPutFileName)
 
-                Response.Write(mypdfGen.GeneratePdfDocument(True))
+                Response.BinaryWrite(mypdfGen.GeneratePdfDocument(True))
                 Dim msg As String = mypdfGen.ErrorString
                 ' The response has already been written at this point, so a generator error is
                 ' only logged, along with the full HTML that was used.

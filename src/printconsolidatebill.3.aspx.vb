@@ -23,16 +23,16 @@ Partial Class OP_PrintConsolidateBill
         Dim dt As DataTable
         Dim FileStr As String = ""
         Dim _GenFunction As GenFunction
-        Dim _RegBLL As Datamate.Mediware.CAS.Domain.RegistrationBLL
+        Dim _RegBLL As Cylaza.Mediware.CAS.Domain.RegistrationBLL
         Dim sw As StringBuilder
         Dim PtAmountDescDT As New DataTable
         _GenFunction = New GenFunction
         Dim TotalBalanceAmount As Double
         Dim RowCount As Integer = 0
-        Dim _OPBillBLL As New Datamate.Mediware.CAS.Domain.OPBillBLL
+        Dim _OPBillBLL As New Cylaza.Mediware.CAS.Domain.OPBillBLL
         sw = New StringBuilder
         TotalBalanceAmount = 0
-        _RegBLL = New Datamate.Mediware.CAS.Domain.RegistrationBLL
+        _RegBLL = New Cylaza.Mediware.CAS.Domain.RegistrationBLL
         Dim objsw As StreamReader
         Dim _PrintTable As PrintTable
         Dim _PrintTableList As PrintTableList
@@ -172,7 +172,7 @@ Partial Class OP_PrintConsolidateBill
                 FileStr = FileStr.Replace("[Remarks]", dtDetail.Rows(0)("opc_desc").ToString())
                 FileStr = FileStr.Replace("[InvioceDatetime]", _GenFunction.GetLocalTime(Date.Now, "dd/MM/yyyy hh:mm:ss tt"))
 
-                Dim _PdfGenerator As New Datamate.Mediware.PdfGenerator.PDFGenerator
+                Dim _PdfGenerator As New Cylaza.Mediware.PdfGenerator.PDFGenerator
                 _PdfGenerator.SourceHtmlString = FileStr
                 ' The file name has one-second resolution, so two prints in the same second get
                 ' the same name.

@@ -1,0 +1,33 @@
+Imports Xunit
+
+Public Class PageTests
+
+    <Fact>
+    Public Sub PageRendersItsWholeMarkup()
+        Dim html As String = New Site().GetText("Page=ConsolBill")
+        Assert.Contains("if ('ConsolBill' == ""PendingAppr"")", html)
+        Assert.Contains("if ('ConsolBill' == 'ConsolRefund') {", html)
+        Assert.Contains("document.getElementById('btPrint');", html)
+        Assert.Matches("<div class=""TitleDisplay""><span id=""spTitle"">Print Preview</span></div>\s*<div class=""PrintPage"">\s*<div class=""PrintArea"">\s*<div class=""PrintButtons"">\s*<img id=""imgPrint""", html)
+        Assert.Contains("id=""hfopcslno""", html)
+        Assert.Matches("id=""hdncurrency"" type=""hidden"" />\s*</div>", html)
+        Assert.DoesNotContain("No Data Found", html)
+    End Sub
+
+    <Fact>
+    Public Sub ApiWithAWrongSessionIsRefused()
+        Dim text As String = New Site().GetText("API=Y&HoCode=MH01&Type=InvoiceSummary&opcslno=1&Session=" & Site.Hmac("2"))
+        Assert.StartsWith("Authentication failed", text)
+    End Sub
+
+    <Fact>
+    Public Sub ApiForAHospitalWithoutPortalSettingsPrintsNothing()
+        Site.Sql("INSERT INTO hospital (mh_code, mhc_name) VALUES ('NOPORTAL', 'No Portal Hospital') ON CONFLICT DO NOTHING")
+        Dim before As Integer = Site.LogText().Length
+        Dim browser As New Site
+        Dim text As String = browser.GetText("API=Y&HoCode=NOPORTAL&Type=RecieptInvoice&opcslno=77&Session=" & Site.Hmac("77"))
+        Assert.Contains("Portal User is not configured in portal settings", Site.LogText().Substring(before))
+        Assert.Equal("text/html", browser.ContentType)
+        Assert.DoesNotContain("Authentication failed", text)
+    End Sub
+End Class
