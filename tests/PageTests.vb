@@ -30,4 +30,13 @@ Public Class PageTests
         Assert.Equal("text/html", browser.ContentType)
         Assert.DoesNotContain("Authentication failed", text)
     End Sub
+
+    <Fact>
+    Public Sub ApiSignsThePortalUserInForTheSession()
+        Dim browser As New Site
+        Dim text As String = browser.PdfText("API=Y&HoCode=MH01&Type=RecieptInvoice&opcslno=10&Session=" & Site.Hmac("10"))
+        Assert.Contains("12 Harbour Road, Dubai (MH01)", text)
+        ' The session now holds the hospital, so a print without API=Y runs too.
+        Assert.Contains("(MH01)", browser.PdfText("Type=RecieptInvoice&opcslno=11"))
+    End Sub
 End Class

@@ -34,13 +34,24 @@ Public Class Site
         Return config.SelectSingleNode("//appSettings/add[@key='" & key & "']/@value").Value
     End Function
 
-    Public Shared Sub Sql(ByVal commandText As String)
+    Public Shared Function Sql(ByVal commandText As String) As Object
         Using connection As New NpgsqlConnection(Setting("ConnectionString"))
             connection.Open()
             Using command As New NpgsqlCommand(commandText, connection)
-                command.ExecuteNonQuery()
+                Return command.ExecuteScalar()
             End Using
         End Using
+    End Function
+
+    ''' <summary>
+    ''' Loads the tests' bills (Data/bills.sql) once into the site's fresh database.
+    ''' </summary>
+    Public Shared Sub LoadBills()
+        SyncLock Root
+            If Sql("SELECT count(*) FROM users WHERE usc_code = 'U1'") = 0 Then
+                Sql(File.ReadAllText(Path.Combine(Root, "tests", "Data", "bills.sql")))
+            End If
+        End SyncLock
     End Sub
 
     Public Shared Function Hmac(ByVal data As String) As String
@@ -48,6 +59,10 @@ Public Class Site
             Return BitConverter.ToString(hash.ComputeHash(Encoding.UTF8.GetBytes(data))).Replace("-", "").ToLowerInvariant()
         End Using
     End Function
+
+    Public Sub New()
+        LoadBills()
+    End Sub
 
     Public Function GetBytes(ByVal query As String, Optional ByVal path As String = "/OP/PrintConsolidateBill.aspx") As Byte()
         Dim request As HttpWebRequest = WebRequest.Create(Url.Replace("/OP/PrintConsolidateBill.aspx", path) & "?" & query)
