@@ -50,10 +50,10 @@ Partial Class OP_PrintConsolidateBill
             prtdatatable = prtTableCollection.GetPrintTable("[InvoiceDetails]")
             DtCurr = bl.GetCurrencyAsDt
             Dim decCurr As String = ""
-            Dim decimalCount As String = ""
+            Dim coinNotation As String = ""
             If DtCurr.Rows.Count > 0 Then
                 decCurr = DtCurr.Rows(0)("CURRANCY") & ""
-                decimalCount = DtCurr.Rows(0)("COINNOTATION") & ""
+                coinNotation = DtCurr.Rows(0)("COINNOTATION") & ""
             End If
             If dtPrint.Rows.Count > 0 Then
                 ' Both flags are decided from the first row alone and are used later only to
@@ -201,9 +201,8 @@ Partial Class OP_PrintConsolidateBill
                                     ' open or close tags in the generated table.
                                     tblsb.AppendLine("<td style='" + col.ItemStyle + prtdatatable.ItemDefaultCellStyle + "'>" + dtPrint.Rows(i)("PCC_DESC").ToString().Replace("<", "&lt;").Replace(">", "&gt;") + "</td>")
                                 Case "Gross"
-                                    ' decimalCount comes from COINNOTATION. If the currency table
-                                    ' has no rows it stays empty, and Convert.ToInt32 on an empty
-                                    ' string throws, so no PDF is produced.
+                                    ' decimalCount is the hospital's decimal count
+                                    ' (HospitalDecimal), set in Page_Load.
                                     tblsb.AppendLine("<td style='" + col.ItemStyle + prtdatatable.ItemDefaultCellStyle + "'>" + FormatNumber(Convert.ToDouble(dtPrint.Rows(i)("GROSS")), Convert.ToInt32(decimalCount), , , False) + "</td>")
                                 Case "Discount"
                                     tblsb.AppendLine("<td style='" + col.ItemStyle + prtdatatable.ItemDefaultCellStyle + "'>" + FormatNumber(Convert.ToDouble(dtPrint.Rows(i)("opdn_discount")), Convert.ToInt32(decimalCount), , , False) + "</td>")
@@ -256,7 +255,7 @@ Partial Class OP_PrintConsolidateBill
                 If Convert.ToDouble(PtPayable) = 0 Then
                     dInWords = "NIL"
                 Else
-                    dInWords = test.NumberToWords(PtPayable, Convert.ToInt32(decimalCount), decCurr, decimalCount, "")
+                    dInWords = test.NumberToWords(PtPayable, Convert.ToInt32(decimalCount), decCurr, coinNotation, "")
                 End If
 
                 Htmlcontent = Htmlcontent.Replace("[PatientPaywords]", dInWords)
@@ -274,7 +273,7 @@ Partial Class OP_PrintConsolidateBill
                 If Convert.ToDouble(ncAmount) = 0 Then
                     Im = "NIL"
                 Else
-                    Im = test.NumberToWords(ncAmount, Convert.ToInt32(decimalCount), decCurr, decimalCount, "")
+                    Im = test.NumberToWords(ncAmount, Convert.ToInt32(decimalCount), decCurr, coinNotation, "")
                 End If
 
                 Htmlcontent = Htmlcontent.Replace("[ClaimedAmtWords]", Im)

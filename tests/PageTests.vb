@@ -15,6 +15,16 @@ Public Class PageTests
     End Sub
 
     <Fact>
+    Public Sub PrintsWithoutRowsShowNoData()
+        Dim browser As New Site
+        browser.SignIn("MH01", "U1")
+        For Each print As String In {"Type=InvoiceDetail&opcslno=999", "Type=InvoiceSummary&opcslno=999"}
+            Assert.Contains("No Data Found !", browser.GetText(print))
+            Assert.Equal("text/html", browser.ContentType)
+        Next
+    End Sub
+
+    <Fact>
     Public Sub ApiWithAWrongSessionIsRefused()
         Dim text As String = New Site().GetText("API=Y&HoCode=MH01&Type=InvoiceSummary&opcslno=1&Session=" & Site.Hmac("2"))
         Assert.StartsWith("Authentication failed", text)
@@ -33,9 +43,15 @@ Public Class PageTests
 
     <Fact>
     Public Sub ApiSignsThePortalUserInForTheSession()
+        Dim signedIn As New Site
+        signedIn.SignIn("MH01", "U1")
+        Assert.Contains("Duplicate Bill", signedIn.PdfText("Type=InvoiceSummary&opcslno=20"))
+        ' The portal user holds the right to print originals.
         Dim browser As New Site
-        Dim text As String = browser.PdfText("API=Y&HoCode=MH01&Type=RecieptInvoice&opcslno=10&Session=" & Site.Hmac("10"))
+        Dim text As String = browser.PdfText("API=Y&HoCode=MH01&Type=InvoiceSummary&opcslno=20&Session=" & Site.Hmac("20"))
         Assert.Contains("12 Harbour Road, Dubai (MH01)", text)
+        Assert.Contains("OPC-0020", text)
+        Assert.DoesNotContain("Duplicate Bill", text)
         ' The session now holds the hospital, so a print without API=Y runs too.
         Assert.Contains("(MH01)", browser.PdfText("Type=RecieptInvoice&opcslno=11"))
     End Sub

@@ -1,6 +1,7 @@
 -- Rows the print tests run on; the hospital MH01 and the currency come with the schema.
 INSERT INTO users (usc_code, usc_name) VALUES ('U1', 'Anna Cashier'), ('U2', 'Ben Supervisor'), ('PORTAL', 'Portal User');
-INSERT INTO usermenu (usc_code, cmenu_uniqueid) VALUES ('U2', 'ALLOW_ORIGINAL_CONSOLIDATE_PRINT');
+INSERT INTO usermenu (usc_code, cmenu_uniqueid) VALUES ('U2', 'ALLOW_ORIGINAL_CONSOLIDATE_PRINT'), ('PORTAL', 'ALLOW_ORIGINAL_CONSOLIDATE_PRINT');
+INSERT INTO hospital (mh_code, mhc_name, mhc_vatenabled) VALUES ('MH02', 'City Clinic', 'N');
 INSERT INTO portalsettings (mh_code, psc_defportaluscode) VALUES ('MH01', 'PORTAL');
 INSERT INTO counter (cnc_code, cnc_desc) VALUES ('C1', 'Main Counter');
 INSERT INTO doctor (doc_code, doc_name) VALUES ('D1', 'Dr. Omar Haddad'), ('D2', 'Dr. Lina Saleh');
@@ -31,3 +32,41 @@ INSERT INTO visit (vscslno, pt_no, mh_code, vsd_date, opccacr) VALUES (11, 'PT10
 INSERT INTO opconsbill (opcslno, op_no, vscslno, doc_code, opd_date, cnc_code, usc_code, opn_gross, opn_netamt, rpn_ptpayable, opn_cash)
 VALUES (11, 'OPC-0011', 11, 'D1', '2026-11-03 11:00', 'C1', 'U1', 150.25, 150.25, 150.25, 150.25);
 INSERT INTO opbilldetail (vscslno, opcslno, doc_code, pdc_code, rpn_rate, groamt, rpn_ptpayable) VALUES (11, 11, 'D1', 'CON1', 150.25, 150.25, 150.25);
+
+-- Visit 20, bill 20: a cash bill over two categories and two packages, with a discount and a
+-- refund, paid part cash, part card.
+INSERT INTO service (pdc_code, pc_code, pdc_desc, pdc_alias, cpt_code, pdc_visit) VALUES
+ ('PKA1', '03', 'Fasting Glucose', 'PACKAGE A', '', 'N'),
+ ('PKA2', '03', 'Urine Routine', 'PACKAGE A', '', 'N'),
+ ('PKB1', '03', 'Chest X-Ray', 'PACKAGE B', '', 'N');
+INSERT INTO visit (vscslno, pt_no, mh_code, vsd_date, opccacr) VALUES (20, 'PT100', 'MH01', '2026-11-05 08:30', 'Cash');
+INSERT INTO opconsbill (opcslno, op_no, vscslno, doc_code, opd_date, cnc_code, usc_code, opn_gross, opn_discount, opn_netamt, opn_refund,
+    rpn_ptpayable, opn_cash, opn_card, opc_hosbkccode, bpc_paytypes)
+VALUES (20, 'OPC-0020', 20, 'D1', '2026-11-05 09:40', 'C1', 'U1', 1800, 20, 1780, 50, 1730, 730, 1000, 'HB1', 'Visa Card');
+INSERT INTO opbilldetail (vscslno, opcslno, doc_code, pdc_code, rp_no, rpn_rate, groamt, rpn_disamt, disper, paypay, rpn_ptpayable, rpn_refund) VALUES
+ (20, 20, 'D1', 'CON1', '', 200, 200, 20, 10, 180, 180, 0),
+ (20, 20, 'D2', 'LAB1', '', 400, 400, 0, 0, 400, 400, 50),
+ (20, 20, 'D2', 'LAB2', '', 300, 300, 0, 0, 300, 300, 0),
+ (20, 20, 'D2', 'PKA1', 'P1', 250, 250, 0, 0, 250, 250, 0),
+ (20, 20, 'D2', 'PKA2', 'P1', 150, 150, 0, 0, 150, 150, 0),
+ (20, 20, 'D2', 'PKB1', 'P2', 500, 500, 0, 0, 500, 500, 0);
+
+-- Visit 21, bill 21: an insured credit bill, one line outside the scheme.
+INSERT INTO visit (vscslno, pt_no, mh_code, vsd_date, opccacr, cuc_code, ins_slno) VALUES (21, 'PT100', 'MH01', '2026-11-06 08:30', 'Credit', 'CU1', 1);
+INSERT INTO opconsbill (opcslno, op_no, vscslno, doc_code, opd_date, cnc_code, usc_code, opn_gross, opn_netamt, opn_credit, opn_copayded_credit,
+    opc_copayded_split, opn_saletaxcopayded, rpn_deduct, rpn_copayment, tottax, rpn_ptpayable, opn_cash)
+VALUES (21, 'OPC-0021', 21, 'D1', '2026-11-06 09:10', 'C1', 'U1', 900, 900, 610, 90, 'Y', 4.5, 20, 70, 45, 304.5, 304.5);
+INSERT INTO opbilldetail (vscslno, opcslno, doc_code, pdc_code, rpc_scheme, rpn_rate, groamt, rpn_deduct, rpn_copayment, cramt, paypay,
+    taxper, taxch, taxcr, rpn_notinsured, rpn_ptpayable) VALUES
+ (21, 21, 'D1', 'CON1', 'Y', 300, 300, 20, 30, 250, 50, 5, 2.5, 12.5, 0, 52.5),
+ (21, 21, 'D1', 'LAB1', 'Y', 400, 400, 0, 40, 360, 40, 5, 2, 18, 0, 42),
+ (21, 21, 'D1', 'LAB2', 'N', 200, 200, 0, 0, 0, 200, 5, 10, 0, 200, 210);
+INSERT INTO opbillprint (opcslno, opc_type) VALUES (20, 'S'), (20, 'S');
+
+-- Visit 22, bill 22: a cancelled cash bill of three lines with a round off.
+INSERT INTO visit (vscslno, pt_no, mh_code, vsd_date, opccacr) VALUES (22, 'PT100', 'MH01', '2026-11-07 08:30', 'Cash');
+INSERT INTO opconsbill (opcslno, op_no, vscslno, doc_code, opd_date, opn_cancel, cnc_code, usc_code, opn_gross, opn_discount, opn_netamt, opn_round,
+    rpn_ptpayable, opn_cash)
+VALUES (22, 'OPC-0022', 22, 'D2', '2026-11-07 09:00', 'C', 'C1', 'U1', 520.75, 25.5, 495.25, -0.25, 495, 495);
+INSERT INTO opbilldetail (vscslno, opcslno, doc_code, pdc_code, rpn_rate, groamt, rpn_disamt, paypay) VALUES
+ (22, 22, 'D2', 'CON1', 150, 150, 0, 150), (22, 22, 'D2', 'LAB1', 255.25, 255.25, 25.5, 229.75), (22, 22, 'D2', 'LAB2', 115.5, 115.5, 0, 115.5);
