@@ -70,3 +70,21 @@ INSERT INTO opconsbill (opcslno, op_no, vscslno, doc_code, opd_date, opn_cancel,
 VALUES (22, 'OPC-0022', 22, 'D2', '2026-11-07 09:00', 'C', 'C1', 'U1', 520.75, 25.5, 495.25, -0.25, 495, 495);
 INSERT INTO opbilldetail (vscslno, opcslno, doc_code, pdc_code, rpn_rate, groamt, rpn_disamt, paypay) VALUES
  (22, 22, 'D2', 'CON1', 150, 150, 0, 150), (22, 22, 'D2', 'LAB1', 255.25, 255.25, 25.5, 229.75), (22, 22, 'D2', 'LAB2', 115.5, 115.5, 0, 115.5);
+
+-- Refund 30 of bill 20 (cash): five lines in three categories.
+INSERT INTO oprefund (rocslno, ro_no, opcslno, rfd_date, ron_gross, ron_discount, ron_netamt, ron_ptpayable, opc_remarks)
+VALUES (30, 'RF-0030', 20, '2026-11-08 12:00', 1300, 20, 1280, 1280, 'Not performed');
+INSERT INTO oprefunddetail (rocslno, lineid, groamt, rfn_disamt, paypay, rfn_netamt)
+SELECT 30, lineid, groamt, rpn_disamt, paypay, groamt - rpn_disamt FROM opbilldetail WHERE opcslno = 20 AND pdc_code <> 'PKB1';
+
+-- Refund 31 of bill 21 (insured credit): one line in the scheme, one outside it.
+INSERT INTO oprefund (rocslno, ro_no, opcslno, rfd_date, ron_gross, ron_netamt, ron_tottax, ron_totdeduct, ron_totcopayment, ron_credit,
+    ron_copayded_credit, roc_copayded_split, saletaxch, saletaxcr, ron_saletaxcopayded, ron_ptpayable)
+VALUES (31, 'RF-0031', 21, '2026-11-09 12:00', 500, 500, 25, 20, 30, 250, 50, 'Y', 12.5, 12.5, 2.5, 262.5);
+INSERT INTO oprefunddetail (rocslno, lineid, groamt, rpn_rtdeduct, rpn_rtcopayment, cramt, paypay, rfn_netamt, rfn_tottaxch, rfn_tottaxcr)
+SELECT 31, lineid, groamt, rpn_deduct, rpn_copayment, cramt, paypay, groamt, taxch, taxcr FROM opbilldetail WHERE opcslno = 21 AND pdc_code IN ('CON1', 'LAB2');
+
+-- Refund 32 of bill 22, cancelled.
+INSERT INTO oprefund (rocslno, ro_no, opcslno, rfd_date, roc_cancel, ron_gross, ron_netamt, ron_ptpayable)
+VALUES (32, 'RF-0032', 22, '2026-11-10 12:00', 'C', 150, 150, 150);
+INSERT INTO oprefunddetail (rocslno, lineid, groamt, paypay, rfn_netamt) SELECT 32, lineid, groamt, paypay, groamt FROM opbilldetail WHERE opcslno = 22 AND pdc_code = 'CON1';
