@@ -88,3 +88,9 @@ SELECT 31, lineid, groamt, rpn_deduct, rpn_copayment, cramt, paypay, groamt, tax
 INSERT INTO oprefund (rocslno, ro_no, opcslno, rfd_date, roc_cancel, ron_gross, ron_netamt, ron_ptpayable)
 VALUES (32, 'RF-0032', 22, '2026-11-10 12:00', 'C', 150, 150, 150);
 INSERT INTO oprefunddetail (rocslno, lineid, groamt, paypay, rfn_netamt) SELECT 32, lineid, groamt, paypay, groamt FROM opbilldetail WHERE opcslno = 22 AND pdc_code = 'CON1';
+
+-- Bill 20 settled the dues of three earlier bills from two modules.
+INSERT INTO duecollection (opcslno, dbn_slno, dbc_module, dbc_billno, dbd_billdate, dbn_billamt, dbn_dueamt, dbn_collamt) VALUES
+ (20, 1, 'OP', 'OP-0101', '2026-09-01', 500, 200, 200),
+ (20, 2, 'Pharmacy', 'PH-0077', '2026-09-15', 120.5, 60.25, 60.25),
+ (20, 3, 'OP', 'OP-0140', '2026-10-02', 800, 300, 150);
