@@ -701,8 +701,8 @@ Partial Class OP_PrintConsolidateBill
                     For refundRowCount = 0 To dtRefundBillDetails.Rows.Count - 1
                         ' A null refunded tax counts as 0. These values are subtracted from the
                         ' tax total both in [Taxtotal] and in the claimed amount.
-                        refundTotalCh = IIf(IsDBNull(dtRefundBillDetails.Rows(refundRowCount).Item("rfn_tottaxch")), 0.0, dtRefundBillDetails.Rows(refundRowCount).Item("rfn_tottaxch"))
-                        refundTotalCr = IIf(IsDBNull(dtRefundBillDetails.Rows(refundRowCount).Item("rfn_tottaxcr")), 0.0, dtRefundBillDetails.Rows(refundRowCount).Item("rfn_tottaxcr"))
+                        refundTotalCh += IIf(IsDBNull(dtRefundBillDetails.Rows(refundRowCount).Item("rfn_tottaxch")), 0.0, dtRefundBillDetails.Rows(refundRowCount).Item("rfn_tottaxch"))
+                        refundTotalCr += IIf(IsDBNull(dtRefundBillDetails.Rows(refundRowCount).Item("rfn_tottaxcr")), 0.0, dtRefundBillDetails.Rows(refundRowCount).Item("rfn_tottaxcr"))
                     Next
                 End If
 

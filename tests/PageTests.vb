@@ -18,7 +18,7 @@ Public Class PageTests
     Public Sub PrintsWithoutRowsShowNoData()
         Dim browser As New Site
         browser.SignIn("MH01", "U1")
-        For Each print As String In {"Type=InvoiceDetail&opcslno=999", "Type=InvoiceSummary&opcslno=999"}
+        For Each print As String In {"Type=InvoiceDetail&opcslno=999", "Type=InvoiceSummary&opcslno=999", "Type=ApproximateInvoiceDetail&vscslno=999&ptno=PT100&DoCode=D1,"}
             Assert.Contains("No Data Found !", browser.GetText(print))
             Assert.Equal("text/html", browser.ContentType)
         Next

@@ -94,3 +94,22 @@ INSERT INTO duecollection (opcslno, dbn_slno, dbc_module, dbc_billno, dbd_billda
  (20, 1, 'OP', 'OP-0101', '2026-09-01', 500, 200, 200),
  (20, 2, 'Pharmacy', 'PH-0077', '2026-09-15', 120.5, 60.25, 60.25),
  (20, 3, 'OP', 'OP-0140', '2026-10-02', 800, 300, 150);
+
+-- Visit 40: services ordered by two doctors, not yet billed, for an estimate.
+INSERT INTO visit (vscslno, pt_no, mh_code, vsd_date, opccacr) VALUES (40, 'PT100', 'MH01', '2026-11-12 08:00', 'Cash');
+INSERT INTO opbilldetail (vscslno, doc_code, pdc_code, rp_no, rpn_rate, groamt, rpn_disamt, paypay, taxper, taxch) VALUES
+ (40, 'D1', 'CON1', '', 250, 250, 25, 225, 5, 11.25),
+ (40, 'D2', 'LAB1', '', 400, 400, 0, 400, 5, 20),
+ (40, 'D2', 'PKA1', 'P1', 250, 250, 0, 250, 0, 0),
+ (40, 'D2', 'PKA2', 'P1', 150, 150, 0, 150, 0, 0);
+
+-- Visit 41: under a scheme that covers all its services.
+INSERT INTO visit (vscslno, pt_no, mh_code, vsd_date, opccacr, cuc_code, sc_code) VALUES (41, 'PT100', 'MH01', '2026-11-13 08:00', 'Credit', 'CU1', 'SC1');
+INSERT INTO opbilldetail (vscslno, doc_code, pdc_code, rpc_scheme, rpn_rate, groamt, cramt, taxper, taxcr) VALUES
+ (41, 'D1', 'CON1', 'Y', 300, 300, 300, 5, 15), (41, 'D1', 'LAB2', 'Y', 300, 300, 300, 5, 15);
+
+-- Refund 33, a second refund of bill 21 (visit 21), with its own tax.
+INSERT INTO oprefund (rocslno, ro_no, opcslno, rfd_date, ron_gross, ron_netamt, ron_tottax, ron_credit, ron_ptpayable)
+VALUES (33, 'RF-0033', 21, '2026-11-11 12:00', 400, 400, 20, 360, 42);
+INSERT INTO oprefunddetail (rocslno, lineid, groamt, rpn_rtcopayment, cramt, paypay, rfn_netamt, rfn_tottaxch, rfn_tottaxcr)
+SELECT 33, lineid, groamt, rpn_copayment, cramt, paypay, groamt, taxch, taxcr FROM opbilldetail WHERE opcslno = 21 AND pdc_code = 'LAB1';
