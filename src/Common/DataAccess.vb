@@ -9,6 +9,10 @@ Namespace Cylaza.Mediware.CAS.Domain
     ''' </summary>
     Friend Class DataAccess
 
+        ' Age and sex of the patient p, as printed (e.g. 36Y/F), and the default currency's name.
+        Public Const PatientAge As String = "date_part('year', age(p.ptd_dob))::int || 'Y/' || p.ptc_sex"
+        Public Const DefaultCurrency As String = "(SELECT currancy FROM currency WHERE cuc_default = 'Y' LIMIT 1)"
+
         Public Shared Function GetDataTable(ByVal sql As String, ByVal ParamArray parameters() As Object) As DataTable
             Dim table As New DataTable
             Using connection As New NpgsqlConnection(ConfigurationManager.AppSettings("ConnectionString"))

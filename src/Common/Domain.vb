@@ -43,9 +43,9 @@ Namespace Cylaza.Mediware.CAS.Domain
     Public Class OPBillBLL
 
         ' Patient, visit and bill header of a consolidated bill, shared by its queries.
-        Private Const BillHeader As String = "SELECT p.pt_no, b.op_no, p.ptc_name, date_part('year', age(p.ptd_dob))::int || 'Y/' || p.ptc_sex AS age, p.ptd_dob, " &
+        Private Const BillHeader As String = "SELECT p.pt_no, b.op_no, p.ptc_name, " & DataAccess.PatientAge & " AS age, p.ptd_dob, " &
             "p.ptc_loadd1, p.ptc_loadd2, v.opccacr, cu.cuc_name, b.opd_date, v.vsd_date AS visitdate, d.doc_name, p.nationalid, b.employeeid, b.empname, " &
-            "i.inc_desc, i.ins_policyno, i.poc_name, cu.cuc_gstin, v.ins_slno, v.sc_code, (SELECT currancy FROM currency WHERE cuc_default = 'Y' LIMIT 1) AS currancy, " &
+            "i.inc_desc, i.ins_policyno, i.poc_name, cu.cuc_gstin, v.ins_slno, v.sc_code, " & DataAccess.DefaultCurrency & " AS currancy, " &
             "b.opn_cancel, b.opn_refund, b.opc_copayded_split, b.opn_copayded_credit, b.opn_credit, b.opn_saletaxcopayded, b.opn_cesscopayded, " &
             "b.rpn_deduct, b.rpn_copayment, b.tottax, b.totcess, b.opn_advance, b.rpn_ptpayable, b.opn_round, b.opn_gross, b.opn_discount, b.opn_netamt, " &
             "c.cnc_desc, u.usc_name, b.opc_desc"
@@ -119,7 +119,7 @@ Namespace Cylaza.Mediware.CAS.Domain
         End Function
 
         Public Function FillVisitdetails(ByVal ptno As String, ByVal hoCode As String, ByVal vscslno As String) As DataTable
-            Return DataAccess.GetDataTable("SELECT p.pt_no, p.ptc_name, date_part('year', age(p.ptd_dob))::int || 'Y/' || p.ptc_sex AS agegender, p.ptd_dob, " &
+            Return DataAccess.GetDataTable("SELECT p.pt_no, p.ptc_name, " & DataAccess.PatientAge & " AS agegender, p.ptd_dob, " &
                 "p.ptc_loadd1, p.ptc_loadd2, v.vsd_date, i.inc_desc, p.ptc_mobile, p.ptc_email, i.poc_name, v.sc_code, p.ptc_desc, v.opccacr " &
                 "FROM visit v JOIN patient p ON p.pt_no = v.pt_no LEFT JOIN insurance i ON i.ins_slno = v.ins_slno " &
                 "WHERE v.vscslno::text = @vscslno AND v.pt_no = @ptno AND v.mh_code = @hocode", "vscslno", vscslno, "ptno", ptno, "hocode", hoCode)
@@ -154,8 +154,8 @@ Namespace Cylaza.Mediware.CAS.Domain
         ''' The refund's header columns on every row, one row per refunded line, by category.
         ''' </summary>
         Public Function ConsolidatedRefundDetails(ByVal rocslno As String, ByVal flag As String) As DataTable
-            Return DataAccess.GetDataTable("SELECT r.roc_cancel, p.ptc_name, date_part('year', age(p.ptd_dob))::int || 'Y/' || p.ptc_sex AS age, p.ptc_loadd1, p.ptc_loadd2, " &
-                "v.opccacr AS rpc_cacr, cu.cuc_name, (SELECT currancy FROM currency WHERE cuc_default = 'Y' LIMIT 1) AS currancy, r.ro_no, d.doc_name, r.rfd_date, " &
+            Return DataAccess.GetDataTable("SELECT r.roc_cancel, p.ptc_name, " & DataAccess.PatientAge & " AS age, p.ptc_loadd1, p.ptc_loadd2, " &
+                "v.opccacr AS rpc_cacr, cu.cuc_name, " & DataAccess.DefaultCurrency & " AS currancy, r.ro_no, d.doc_name, r.rfd_date, " &
                 "p.ptd_dob, p.pt_no, b.op_no, v.ins_slno, v.sc_code, r.ron_ptpayable, r.ron_gross, r.ron_discount, r.ron_tottax, r.ron_netamt, r.ron_totdeduct, " &
                 "r.ron_totcopayment, r.ron_credit, r.ron_copayded_credit, r.roc_copayded_split, r.saletaxcr, r.saletaxch, r.ron_saletaxcopayded, r.opc_remarks, " &
                 "s.pc_code, g.pcc_desc, x.rfn_tottaxch, x.rfn_tottaxcr, x.rfn_tottaxch + x.rfn_tottaxcr AS rfn_tottax, x.rfn_disamt, x.groamt, x.rpn_rtdeduct, " &

@@ -16,6 +16,7 @@ Public Class GenFunction
         "Eleven", "Twelve", "Thirteen", "Fourteen", "Fifteen", "Sixteen", "Seventeen", "Eighteen", "Nineteen"}
     Private Shared ReadOnly Tens() As String = {"", "", "Twenty", "Thirty", "Forty", "Fifty", "Sixty", "Seventy", "Eighty", "Ninety"}
     Private Shared ReadOnly Scales() As String = {"", " Thousand", " Million", " Billion"}
+    Private Shared ReadOnly LogLock As New Object
 
     ''' <summary>
     ''' Appends a dated line, and the exception when there is one, to the file named by the
@@ -26,22 +27,18 @@ Public Class GenFunction
         If ex IsNot Nothing Then
             line = line & Environment.NewLine & ex.ToString()
         End If
-        SyncLock Ones
+        SyncLock LogLock
             File.AppendAllText(HttpContext.Current.Server.MapPath(ConfigurationManager.AppSettings("LogFile")), line & Environment.NewLine)
         End SyncLock
     End Sub
 
     ''' <summary>
-    ''' HMAC-SHA256 of data under the key held by the named setting, as lower-case hex when
-    ''' asHex is True, else as Base64.
+    ''' HMAC-SHA256 of data under the key held by the named setting, as lower-case hex (the form
+    ''' the portal sends, asked for by asHex).
     ''' </summary>
     Public Function GetHMACSHA256(ByVal data As String, ByVal keySetting As String, ByVal asHex As Boolean) As String
         Using hmac As New HMACSHA256(Encoding.UTF8.GetBytes(ConfigurationManager.AppSettings(keySetting)))
-            Dim hash() As Byte = hmac.ComputeHash(Encoding.UTF8.GetBytes(data))
-            If Not asHex Then
-                Return Convert.ToBase64String(hash)
-            End If
-            Return BitConverter.ToString(hash).Replace("-", "").ToLowerInvariant()
+            Return BitConverter.ToString(hmac.ComputeHash(Encoding.UTF8.GetBytes(data))).Replace("-", "").ToLowerInvariant()
         End Using
     End Function
 
