@@ -62,13 +62,15 @@ Namespace Cylaza.Mediware.CAS.Domain
             "LEFT JOIN doctor d ON d.doc_code = l.doc_code "
 
         ''' <summary>
-        ''' The bill's header columns on every row, one row per bill line with the line columns.
+        ''' The bill's header columns on every row, one row per category of the bill with its lines'
+        ''' amounts summed, by category; a bill with no lines gives its header row alone.
         ''' </summary>
         Public Function GetConsolidatedPrintPatient(ByVal opcslno As String, ByVal flag As String) As DataTable
-            Return DataAccess.GetDataTable(BillHeader & ", g.pcc_desc, l.groamt AS gross, l.rpn_disamt AS opdn_discount, l.groamt - l.rpn_disamt AS net, " &
-                "l.taxch, l.taxcr, l.cessch, l.cesscr, l.rpn_notinsured" & BillJoins &
-                " LEFT JOIN opbilldetail l ON l.opcslno = b.opcslno LEFT JOIN service s ON s.pdc_code = l.pdc_code LEFT JOIN category g ON g.pc_code = s.pc_code " &
-                "WHERE b.opcslno::text = @opcslno ORDER BY l.lineid", "opcslno", opcslno)
+            Return DataAccess.GetDataTable(BillHeader & ", l.pcc_desc, l.gross, l.opdn_discount, l.net, l.taxch, l.taxcr, l.cessch, l.cesscr, l.rpn_notinsured" & BillJoins &
+                " LEFT JOIN LATERAL (SELECT s.pc_code, g.pcc_desc, sum(l.groamt) AS gross, sum(l.rpn_disamt) AS opdn_discount, sum(l.groamt - l.rpn_disamt) AS net, " &
+                "sum(l.taxch) AS taxch, sum(l.taxcr) AS taxcr, sum(l.cessch) AS cessch, sum(l.cesscr) AS cesscr, sum(l.rpn_notinsured) AS rpn_notinsured " &
+                "FROM opbilldetail l JOIN service s ON s.pdc_code = l.pdc_code JOIN category g ON g.pc_code = s.pc_code " &
+                "WHERE l.opcslno = b.opcslno GROUP BY s.pc_code, g.pcc_desc) l ON true WHERE b.opcslno::text = @opcslno ORDER BY l.pc_code", "opcslno", opcslno)
         End Function
 
         Public Function GetVatEnabledFlag(ByVal hoCode As String) As String
