@@ -34,7 +34,8 @@ Partial Public Class OP_PrintConsolidateBill
                 DivNoContent.Visible = False
 
                 If Request("API") = "Y" Then
-                    If objGeneralFunc.GetHMACSHA256(Request("opcslno").ToString, "API_SESSION_HMAC_KEY", True) = Request("Session").ToString Then
+                    ' The signature covers the hospital and every document number a print reads.
+                    If objGeneralFunc.GetHMACSHA256(Request("HoCode") & "|" & Request("opcslno") & "|" & Request("rocslno") & "|" & Request("vscslno"), "API_SESSION_HMAC_KEY", True) = Request("Session").ToString Then
                         Dim objportaluserBLL As New PortalUserBLL
                         Dim dtPortalresult As DataTable = objportaluserBLL.GetPortalSettings(Request("HoCode"))
                         If Not IsNothing(dtPortalresult) AndAlso dtPortalresult.Rows.Count > 0 Then

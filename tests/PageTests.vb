@@ -26,8 +26,14 @@ Public Class PageTests
 
     <Fact>
     Public Sub ApiWithAWrongSessionIsRefused()
-        Dim text As String = New Site().GetText("API=Y&HoCode=MH01&Type=InvoiceSummary&opcslno=1&Session=" & Site.Hmac("2"))
-        Assert.StartsWith("Authentication failed", text)
+        ' A signature holds only for its own hospital and document numbers.
+        Site.Sql("INSERT INTO portalsettings (mh_code, psc_defportaluscode) SELECT 'MH02', 'PORTAL' WHERE NOT EXISTS (SELECT 1 FROM portalsettings WHERE mh_code = 'MH02')")
+        Dim signed As String = Site.Hmac("MH01|20||")
+        For Each query As String In {"HoCode=MH01&Type=InvoiceSummary&opcslno=20&Session=" & Site.Hmac("MH01|2||"),
+                                     "HoCode=MH02&Type=InvoiceSummary&opcslno=20&Session=" & signed,
+                                     "HoCode=MH01&Type=OP_ConsolidatedRefundSummary&opcslno=20&rocslno=32&Session=" & signed}
+            Assert.StartsWith("Authentication failed", New Site().GetText("API=Y&" & query))
+        Next
     End Sub
 
     <Fact>
@@ -35,7 +41,7 @@ Public Class PageTests
         Site.Sql("INSERT INTO hospital (mh_code, mhc_name) VALUES ('NOPORTAL', 'No Portal Hospital') ON CONFLICT DO NOTHING")
         Dim before As Integer = Site.LogText().Length
         Dim browser As New Site
-        Dim text As String = browser.GetText("API=Y&HoCode=NOPORTAL&Type=RecieptInvoice&opcslno=77&Session=" & Site.Hmac("77"))
+        Dim text As String = browser.GetText("API=Y&HoCode=NOPORTAL&Type=RecieptInvoice&opcslno=77&Session=" & Site.Hmac("NOPORTAL|77||"))
         Assert.Contains("Portal User is not configured in portal settings", Site.LogText().Substring(before))
         Assert.Equal("text/html", browser.ContentType)
         Assert.DoesNotContain("Authentication failed", text)
@@ -48,7 +54,7 @@ Public Class PageTests
         Assert.Contains("Duplicate Bill", signedIn.PdfText("Type=InvoiceSummary&opcslno=20"))
         ' The portal user holds the right to print originals.
         Dim browser As New Site
-        Dim text As String = browser.PdfText("API=Y&HoCode=MH01&Type=InvoiceSummary&opcslno=20&Session=" & Site.Hmac("20"))
+        Dim text As String = browser.PdfText("API=Y&HoCode=MH01&Type=InvoiceSummary&opcslno=20&Session=" & Site.Hmac("MH01|20||"))
         Assert.Contains("12 Harbour Road, Dubai (MH01)", text)
         Assert.Contains("OPC-0020", text)
         Assert.DoesNotContain("Duplicate Bill", text)
