@@ -72,6 +72,7 @@ Partial Class OP_PrintConsolidateBill
         Dim dtRefundBillDetails As DataTable
         Dim strScheme As String
         Dim TempPatPayAmt As Double
+        Dim NewTotalDeduct, NewTotalCoPayment As Double
         Dim TotalTaxAmt, UnitPricech, UnitPricecr, TaxPer, nmTotDerductable, totalGross, NewTotalGrossPTP, NewTotalPTP, NewTotalTaxAmt, NewTotalTaxch, NewTotalTaxcr As Double
         Dim billtyp As String
         Dim PrintableRow As PrintField
@@ -310,7 +311,7 @@ Partial Class OP_PrintConsolidateBill
                                                 If (blnVatYN = True) Then
                                                     sbrowDetails.AppendLine("<td style='" & RowItem.ItemStyle & pl_PrintTable.ItemDefaultCellStyle & "'>" & FormatNumber(UnitPriceDeduct, CInt(decimalCount), , , False) & "</td>")
                                                 End If
-                                            ElseIf item = "Credit" Then
+                                            ElseIf item = "Credit" And (flag = "OC" Or dtHeader.Rows(0).Item("opccacr").ToString() = "Credit") Then
                                                 If flag = "OC" Then
                                                     sbrowDetails.AppendLine("<td style='" & RowItem.ItemStyle & pl_PrintTable.ItemDefaultCellStyle & "'>" & FormatNumber(UnitCopayDeduct, CInt(decimalCount), , , False) & "</td>")
                                                 Else
@@ -403,7 +404,7 @@ Partial Class OP_PrintConsolidateBill
                                                 If (blnVatYN = True) Then
                                                     sbrowDetails.AppendLine("<td style='" & RowItem.ItemStyle & pl_PrintTable.ItemDefaultCellStyle & "'>" & FormatNumber(UnitPriceDeduct, CInt(decimalCount), , , False) & "</td>")
                                                 End If
-                                            ElseIf item = "Credit" Then
+                                            ElseIf item = "Credit" And (flag = "OC" Or dtHeader.Rows(0).Item("opccacr").ToString() = "Credit") Then
                                                 If flag = "OC" Then
                                                     sbrowDetails.AppendLine("<td style='" & RowItem.ItemStyle & pl_PrintTable.ItemDefaultCellStyle & "'>" & FormatNumber(UnitCopayDeduct, CInt(decimalCount), , , False) & "</td>")
                                                 Else
@@ -503,16 +504,15 @@ Partial Class OP_PrintConsolidateBill
                                                 sbPckItms.AppendLine("<td style='" & RowItem.ItemStyle & pl_PrintTable.ItemDefaultCellStyle & "'></td>")
                                             End If
                                         ElseIf item = "Credit" Then
-                                            If flag = "OC" Then
+                                            If flag = "OC" Or dtHeader.Rows(0).Item("opccacr").ToString() = "Credit" Then
                                                 sbPckItms.AppendLine("<td style='" & RowItem.ItemStyle & pl_PrintTable.ItemDefaultCellStyle & "'></td>")
                                             End If
                                         ElseIf item = "Tax%" Then
                                             sbPckItms.AppendLine("<td style='" & RowItem.ItemStyle & pl_PrintTable.ItemDefaultCellStyle & "'></td>")
-                                        ElseIf item = "Tax" Then
+                                        ElseIf item = "Tax" Or item = "Cess" Then
                                             sbPckItms.AppendLine("<td style='" & RowItem.ItemStyle & pl_PrintTable.ItemDefaultCellStyle & "'></td>")
                                         ElseIf item = "PatientPay" Then
-                                            If flag = "TC" Then
-                                            ElseIf flag = "OC" Then
+                                            If flag = "OC" Then
                                             Else
                                                 sbPckItms.AppendLine("<td style='" & RowItem.ItemStyle & pl_PrintTable.ItemDefaultCellStyle & "'></td>")
                                             End If
@@ -562,7 +562,7 @@ Partial Class OP_PrintConsolidateBill
                                             If (blnVatYN = True) Then
                                                 sbrowDetails.AppendLine("<td style='" & RowItem.ItemStyle & pl_PrintTable.ItemDefaultCellStyle & "'>" & FormatNumber(tempDeduct, CInt(decimalCount), , , False) & "</td>")
                                             End If
-                                        ElseIf item = "Credit" Then
+                                        ElseIf item = "Credit" And (flag = "OC" Or dtHeader.Rows(0).Item("opccacr").ToString() = "Credit") Then
                                             ' Outside OC mode, Credit and PatientPay show patient
                                             ' pay plus the charged and credited tax and cess. For
                                             ' example, 100 + 5 + 3 + 1 + 0.5 gives 109.50 with two
@@ -609,6 +609,8 @@ Partial Class OP_PrintConsolidateBill
                             newtotalCessch = newtotalCessch + tempCessch
                             newtotalCesscr = newtotalCesscr + tempCesscr
                             NewTotalPTP = NewTotalPTP + TempPatPayAmt
+                            NewTotalDeduct = NewTotalDeduct + tempDeduct
+                            NewTotalCoPayment = NewTotalCoPayment + tempCoPayment
                             If ((dtONE.Rows(i).Item("RPC_SCHEME").ToString() <> "Y") And blnOtherCashEnabled = True) Then
                                 ' Only non-scheme rows add to the non-insured total, and only when
                                 ' other cash is enabled. Each such row adds its net amount minus
@@ -633,9 +635,9 @@ Partial Class OP_PrintConsolidateBill
                                     If RowItem.Visible = True Then
                                         item = RowItem.Id
                                         If item = "Category" Then
-                                            sbrowDetails.AppendLine("<td style='" & RowItem.ItemStyle & pl_PrintTable.ItemDefaultCellStyle & "'></td>")
+                                            sbrowDetails.AppendLine("<td style='" & RowItem.ItemStyle & pl_PrintTable.ItemDefaultCellStyle & "' ><b>" & IIf(IsDBNull(dtONE.Rows(i).Item("PDC_ALIAS")), "", dtONE.Rows(i).Item("PDC_ALIAS").ToString.Replace("<", "&lt;").Replace(">", "&gt;")) & "</b></td>")
                                         ElseIf item = "Description" Then
-                                            sbrowDetails.AppendLine("<td style='" & RowItem.ItemStyle & pl_PrintTable.ItemDefaultCellStyle & "' >" & IIf(IsDBNull(dtONE.Rows(i).Item("PDC_ALIAS")), "", dtONE.Rows(i).Item("PDC_ALIAS")) & "</td>")
+                                            sbrowDetails.AppendLine("<td style='" & RowItem.ItemStyle & pl_PrintTable.ItemDefaultCellStyle & "'></td>")
                                         ElseIf item = "Unit" Then
                                             sbrowDetails.AppendLine("<td style='" & RowItem.ItemStyle & pl_PrintTable.ItemDefaultCellStyle & "'></td>")
                                         ElseIf item = "Gross" Then
@@ -654,7 +656,7 @@ Partial Class OP_PrintConsolidateBill
                                             If (blnVatYN = True) Then
                                                 sbrowDetails.AppendLine("<td style='" & RowItem.ItemStyle & pl_PrintTable.ItemDefaultCellStyle & "'>" & FormatNumber(UnitPriceDeduct, CInt(decimalCount), , , False) & "</td>")
                                             End If
-                                        ElseIf item = "Credit" Then
+                                        ElseIf item = "Credit" And (flag = "OC" Or dtHeader.Rows(0).Item("opccacr").ToString() = "Credit") Then
                                             If flag = "OC" Then
                                                 sbrowDetails.AppendLine("<td style='" & RowItem.ItemStyle & pl_PrintTable.ItemDefaultCellStyle & "'>" & FormatNumber(UnitCopayDeduct, CInt(decimalCount), , , False) & "</td>")
                                             Else
@@ -719,8 +721,8 @@ Partial Class OP_PrintConsolidateBill
                 If flag <> "OC" Then
                     PrintHTML = PrintHTML.Replace("[Billother]", "")
                     PrintHTML = PrintHTML.Replace("[BillOtherAmt]", "0.00")
-                    PrintHTML = PrintHTML.Replace("[DeductAmt]", FormatNumber(CDbl(tempDeduct), CInt(decimalCount), , , False))
-                    PrintHTML = PrintHTML.Replace("[CopaymentAmt]", FormatNumber(CDbl(tempCoPayment), CInt(decimalCount), , , False))
+                    PrintHTML = PrintHTML.Replace("[DeductAmt]", FormatNumber(CDbl(NewTotalDeduct), CInt(decimalCount), , , False))
+                    PrintHTML = PrintHTML.Replace("[CopaymentAmt]", FormatNumber(CDbl(NewTotalCoPayment), CInt(decimalCount), , , False))
                     PrintHTML = PrintHTML.Replace("[Deduct Amount]", "Deduct Amount")
                     PrintHTML = PrintHTML.Replace("[Co-Payment Amount]", "Co-Payment Amount")
                     PrintHTML = PrintHTML.Replace("[NetAmt]", FormatNumber(CDbl(NewTotalGrossPTP), CInt(decimalCount), , , False))

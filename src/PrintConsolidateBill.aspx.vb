@@ -780,7 +780,7 @@ Partial Class OP_PrintConsolidateBill
                         tempcaegory = ProviderCategoryCode
                         cmpcatgstr = rp_No
                         ' The last row closes any package group still buffered, since no later row
-                        ' will trigger a flush. Here the label goes in the Description cell and
+                        ' will trigger a flush. Here the label goes in the Category cell and
                         ' comes from this row, which belongs to the group.
                         If cattempRow = dtOpConsolidatedPrint.Rows.Count - 1 And subtotalwrite And rowstring2.Length > 0 Then
                             rowstring.AppendLine("<tr style='" & pt.ItemRowStyle & "' >")
@@ -789,9 +789,9 @@ Partial Class OP_PrintConsolidateBill
                                     Dim rowsDoc As String = TaxcategoryLastRow.Id
                                     Select Case rowsDoc
                                         Case "Category"
-                                            rowstring.AppendLine("<td style='" & TaxcategoryLastRow.ItemStyle & pt.ItemDefaultCellStyle & "'></td>")
+                                            rowstring.AppendLine("<td style='" & TaxcategoryLastRow.ItemStyle & pt.ItemDefaultCellStyle & "' ><b>" & IIf(IsDBNull(dtOpConsolidatedPrint.Rows(cattempRow).Item("PDC_ALIAS")) = True, "", dtOpConsolidatedPrint.Rows(cattempRow).Item("PDC_ALIAS").ToString.Replace("<", "&lt;").Replace(">", "&gt;")) & "</b></td>")
                                         Case "Description"
-                                            rowstring.AppendLine("<td style='" & TaxcategoryLastRow.ItemStyle & pt.ItemDefaultCellStyle & "' >" & IIf(IsDBNull(dtOpConsolidatedPrint.Rows(cattempRow).Item("PDC_ALIAS")) = True, "", dtOpConsolidatedPrint.Rows(cattempRow).Item("PDC_ALIAS")) & "</td>")
+                                            rowstring.AppendLine("<td style='" & TaxcategoryLastRow.ItemStyle & pt.ItemDefaultCellStyle & "'></td>")
                                         Case "Unit"
                                             rowstring.AppendLine("<td style='" & TaxcategoryLastRow.ItemStyle & pt.ItemDefaultCellStyle & "'></td>")
                                         Case "Gross"

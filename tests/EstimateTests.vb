@@ -38,5 +38,7 @@ Public Class EstimateTests
         ' Tax 45.00 less 25.00 refunded by RF-0031 and 20.00 by RF-0033.
         Assert.Matches("Net Amount\s+900\.00\s+Tax\s+0\.00", text)
         Assert.Matches("Patient Payable\s+900\.00", text)
+        ' Deduct and co-payment are the totals of all the lines.
+        Assert.Matches("Deduct Amount\s+20\.00\s+Co-Payment Amount\s+70\.00", text)
     End Sub
 End Class
