@@ -227,7 +227,7 @@ Partial Class OP_PrintConsolidateBill
                     For i = 0 To dtONE.Rows.Count - 1
                         ' In TC mode, rows whose RPC_SCHEME is "N" are skipped entirely. They
                         ' appear neither in the table nor in any total.
-                        If flag = "TC" And dtONE.Rows(i).Item("RPC_SCHEME") = "N" Then
+                        If flag = "TC" And dtONE.Rows(i).Item("RPC_SCHEME").ToString = "N" Then
                         Else
                             tempGrossAmt = IIf(IsDBNull(dtONE.Rows(i).Item("GROAMT")), 0, dtONE.Rows(i).Item("GROAMT"))
                             tempDisc = IIf(IsDBNull(dtONE.Rows(i).Item("RPN_DISAMT")), 0, dtONE.Rows(i).Item("RPN_DISAMT"))

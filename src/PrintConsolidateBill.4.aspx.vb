@@ -117,7 +117,7 @@ Partial Class OP_PrintConsolidateBill
                 If dtHIS.Rows(0).Item("ptc_loadd1").ToString() <> "" And dtHIS.Rows(0).Item("PTC_LOADD2").ToString() <> "" Then
                     str = str.Replace("[Address]", dtHIS.Rows(0).Item("PTC_LOADD1").ToString() + "," + dtHIS.Rows(0).Item("PTC_LOADD2").ToString())
                 Else
-                    str = str.Replace("[Address]", dtHIS.Rows(0).Item("PTC_LOADD1").ToString())
+                    str = str.Replace("[Address]", dtHIS.Rows(0).Item("PTC_LOADD1").ToString() + dtHIS.Rows(0).Item("PTC_LOADD2").ToString())
                 End If
                 ' Only Credit bills add the CUC_NAME value to the title.
                 If dtHIS.Rows(0).Item("RPC_CACR").ToString = "Credit" Then
@@ -235,7 +235,7 @@ Partial Class OP_PrintConsolidateBill
                 dtCash = dv.ToTable(True, "PC_CODE", "PCC_DESC")
 
                 incId = ""
-                Dim PatientPayable As Double = Convert.ToDouble((dtHIS.Rows(0).Item("RON_PTPAYABLE")).ToString())
+                Dim PatientPayable As Double = Convert.ToDouble(IIf(IsDBNull(dtHIS.Rows(0).Item("RON_PTPAYABLE")), 0, dtHIS.Rows(0).Item("RON_PTPAYABLE")))
 
                 ' A category heading row is written whenever PC_CODE differs from the previous
                 ' row's. Rows therefore have to arrive ordered by PC_CODE to get one heading per
@@ -547,9 +547,9 @@ Partial Class OP_PrintConsolidateBill
                 ' signed value from above stays. Only the other paths show this absolute value.
                 ' Example: RON_CREDIT of -40 with TC but no split prints 40 here.
                 If flag = "TC" Then
-                    AmtClaimed = Math.Abs(Convert.ToDouble(dtHIS.Rows(0).Item("RON_COPAYDED_CREDIT").ToString))
+                    AmtClaimed = Math.Abs(Convert.ToDouble(IIf(IsDBNull(dtHIS.Rows(0).Item("RON_COPAYDED_CREDIT")), 0, dtHIS.Rows(0).Item("RON_COPAYDED_CREDIT"))))
                 Else
-                    AmtClaimed = Math.Abs(Convert.ToDouble(dtHIS.Rows(0).Item("RON_CREDIT").ToString))
+                    AmtClaimed = Math.Abs(Convert.ToDouble(IIf(IsDBNull(dtHIS.Rows(0).Item("RON_CREDIT")), 0, dtHIS.Rows(0).Item("RON_CREDIT"))))
                 End If
 
                 If AmtClaimed > 0 Then
@@ -570,7 +570,7 @@ Partial Class OP_PrintConsolidateBill
                 patientPaywords = ""
                 ' This re-reads the header value. A zero or blank-mapped value prints NIL instead
                 ' of words.
-                PatientPayable = CDbl(IIf(Convert.ToDouble(dtHIS.Rows(0).Item("RON_PTPAYABLE")) <> 0, dtHIS.Rows(0).Item("RON_PTPAYABLE"), 0))
+                PatientPayable = CDbl(IIf(Convert.ToDouble(IIf(IsDBNull(dtHIS.Rows(0).Item("RON_PTPAYABLE")), 0, dtHIS.Rows(0).Item("RON_PTPAYABLE"))) <> 0, dtHIS.Rows(0).Item("RON_PTPAYABLE"), 0))
                 If Convert.ToDouble(PatientPayable) = 0 Then
                     patientPaywords = "NIL"
                 Else
@@ -586,7 +586,7 @@ Partial Class OP_PrintConsolidateBill
                 ' Date.Today is converted implicitly using the current culture's short date,
                 ' unlike the fixed dd/MM/yyyy used for the other dates.
                 str = str.Replace("[PrintDate]", (Date.Today))
-                str = str.Replace("[Remarks]", (dtHIS.Rows(0).Item("OPC_REMARKS")).ToString())
+                str = str.Replace("[Remarks]", (dtHIS.Rows(0).Item("OPC_REMARKS")).ToString().Replace("<", "&lt;").Replace(">", "&gt;"))
                 str = str.Replace("[Username]", (Session.Item("UserName")).ToString())
                 str = str.Replace("[Counter]", (Session.Item("CounterName")).ToString())
                 str = str.Replace("[InvioceDatetime]", CDate(dtHIS.Rows(0).Item("RFD_DATE").ToString).ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture))

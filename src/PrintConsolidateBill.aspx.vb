@@ -343,7 +343,7 @@ Partial Class OP_PrintConsolidateBill
 
                         ' The TC print lists only scheme items. Rows with RPC_SCHEME "N" add
                         ' nothing to any row, subtotal or grand total.
-                        If flag = "TC" And dtOpConsolidatedPrint.Rows(cattempRow).Item("RPC_SCHEME") = "N" Then
+                        If flag = "TC" And dtOpConsolidatedPrint.Rows(cattempRow).Item("RPC_SCHEME").ToString = "N" Then
                             Continue For
                         End If
 
@@ -358,21 +358,21 @@ Partial Class OP_PrintConsolidateBill
                         ProviderCategoryCode = IIf(IsDBNull(dtOpConsolidatedPrint.Rows(cattempRow).Item("PC_CODE").ToString), "", dtOpConsolidatedPrint.Rows(cattempRow).Item("PC_CODE").ToString)
                         ProviderCategory = IIf(IsDBNull(dtOpConsolidatedPrint.Rows(cattempRow).Item("PCC_DESC")), "", dtOpConsolidatedPrint.Rows(cattempRow).Item("PCC_DESC"))
                         rp_No = IIf(IsDBNull(dtOpConsolidatedPrint.Rows(cattempRow).Item("Rp_No")), "", dtOpConsolidatedPrint.Rows(cattempRow).Item("Rp_No"))
-                        discper = IIf(IsDBNull(dtOpConsolidatedPrint.Rows(cattempRow).Item("Disper")), "", dtOpConsolidatedPrint.Rows(cattempRow).Item("Disper"))
-                        CoPayper = IIf(IsDBNull(dtOpConsolidatedPrint.Rows(cattempRow).Item("Rpn_Copaymentper")), "", dtOpConsolidatedPrint.Rows(cattempRow).Item("Rpn_Copaymentper"))
-                        Taxprecentage = IIf(IsDBNull(dtOpConsolidatedPrint.Rows(cattempRow).Item("Taxper")), "", dtOpConsolidatedPrint.Rows(cattempRow).Item("Taxper"))
-                        Tottotaxamt = IIf(IsDBNull(dtOpConsolidatedPrint.Rows(cattempRow).Item("Tottax")), "", dtOpConsolidatedPrint.Rows(cattempRow).Item("Tottax"))
-                        PayToPatient = IIf(IsDBNull(dtOpConsolidatedPrint.Rows(cattempRow).Item("Paypay")), "", dtOpConsolidatedPrint.Rows(cattempRow).Item("Paypay"))
+                        discper = IIf(IsDBNull(dtOpConsolidatedPrint.Rows(cattempRow).Item("Disper")), 0, dtOpConsolidatedPrint.Rows(cattempRow).Item("Disper"))
+                        CoPayper = IIf(IsDBNull(dtOpConsolidatedPrint.Rows(cattempRow).Item("Rpn_Copaymentper")), 0, dtOpConsolidatedPrint.Rows(cattempRow).Item("Rpn_Copaymentper"))
+                        Taxprecentage = IIf(IsDBNull(dtOpConsolidatedPrint.Rows(cattempRow).Item("Taxper")), 0, dtOpConsolidatedPrint.Rows(cattempRow).Item("Taxper"))
+                        Tottotaxamt = IIf(IsDBNull(dtOpConsolidatedPrint.Rows(cattempRow).Item("Tottax")), 0, dtOpConsolidatedPrint.Rows(cattempRow).Item("Tottax"))
+                        PayToPatient = IIf(IsDBNull(dtOpConsolidatedPrint.Rows(cattempRow).Item("Paypay")), 0, dtOpConsolidatedPrint.Rows(cattempRow).Item("Paypay"))
                         ' This reads the same column as Gtotalcredit above, because DataRow lookup
                         ' by name ignores case here.
-                        Gtotalpaytpt = IIf(IsDBNull(dtOpConsolidatedPrint.Rows(cattempRow).Item("Cramt")), "", dtOpConsolidatedPrint.Rows(cattempRow).Item("Cramt"))
-                        TaxChg = IIf(IsDBNull(dtOpConsolidatedPrint.Rows(cattempRow).Item("Taxch")), "", dtOpConsolidatedPrint.Rows(cattempRow).Item("Taxch"))
-                        TaxCr = IIf(IsDBNull(dtOpConsolidatedPrint.Rows(cattempRow).Item("Taxcr")), "", dtOpConsolidatedPrint.Rows(cattempRow).Item("Taxcr"))
+                        Gtotalpaytpt = IIf(IsDBNull(dtOpConsolidatedPrint.Rows(cattempRow).Item("Cramt")), 0, dtOpConsolidatedPrint.Rows(cattempRow).Item("Cramt"))
+                        TaxChg = IIf(IsDBNull(dtOpConsolidatedPrint.Rows(cattempRow).Item("Taxch")), 0, dtOpConsolidatedPrint.Rows(cattempRow).Item("Taxch"))
+                        TaxCr = IIf(IsDBNull(dtOpConsolidatedPrint.Rows(cattempRow).Item("Taxcr")), 0, dtOpConsolidatedPrint.Rows(cattempRow).Item("Taxcr"))
                         strcategorycode = IIf(IsDBNull(dtOpConsolidatedPrint.Rows(cattempRow).Item("PDC_ALIAS")), "", dtOpConsolidatedPrint.Rows(cattempRow).Item("PDC_ALIAS"))
                         strdesc = IIf(IsDBNull(dtOpConsolidatedPrint.Rows(cattempRow).Item("PDC_DESC")), "", dtOpConsolidatedPrint.Rows(cattempRow).Item("PDC_DESC"))
-                        Totcessamt = IIf(IsDBNull(dtOpConsolidatedPrint.Rows(cattempRow).Item("Totcess")), "", dtOpConsolidatedPrint.Rows(cattempRow).Item("Totcess"))
-                        cessch = IIf(IsDBNull(dtOpConsolidatedPrint.Rows(cattempRow).Item("Cessch")), "", dtOpConsolidatedPrint.Rows(cattempRow).Item("Cessch"))
-                        cesscr = IIf(IsDBNull(dtOpConsolidatedPrint.Rows(cattempRow).Item("Cesscr")), "", dtOpConsolidatedPrint.Rows(cattempRow).Item("Cesscr"))
+                        Totcessamt = IIf(IsDBNull(dtOpConsolidatedPrint.Rows(cattempRow).Item("Totcess")), 0, dtOpConsolidatedPrint.Rows(cattempRow).Item("Totcess"))
+                        cessch = IIf(IsDBNull(dtOpConsolidatedPrint.Rows(cattempRow).Item("Cessch")), 0, dtOpConsolidatedPrint.Rows(cattempRow).Item("Cessch"))
+                        cesscr = IIf(IsDBNull(dtOpConsolidatedPrint.Rows(cattempRow).Item("Cesscr")), 0, dtOpConsolidatedPrint.Rows(cattempRow).Item("Cesscr"))
                         ' The net for each row depends on the print mode. Example with gross 1000,
                         ' discount 100, credit 600, deduct 50 and co-pay 150: TC gives 1000 - (100
                         ' + 600) = 300, OC gives 1000 - (100 + 50 + 150) = 700, and any other flag
@@ -639,7 +639,7 @@ Partial Class OP_PrintConsolidateBill
                                             End If
                                         Case "Tax%"
                                             rowstring2.AppendLine("<td style='" & TaxcategorymiddleRow.ItemStyle & pt.ItemDefaultCellStyle & "'></td>")
-                                        Case "Tax"
+                                        Case "Tax", "Cess"
                                             rowstring2.AppendLine("<td style='" & TaxcategorymiddleRow.ItemStyle & pt.ItemDefaultCellStyle & "'></td>")
                                         Case "PatientPay"
                                             If flag = "TC" Then
@@ -736,12 +736,13 @@ Partial Class OP_PrintConsolidateBill
                                             End If
                                             ' On insured or SC_CODE bills the patient share is the
                                             ' charged parts only. Without those details the credit
-                                            ' parts are added too, and a credit bill emits no
-                                            ' PatientPay cell at all.
+                                            ' parts are added too, and a credit bill leaves its
+                                            ' PatientPay cell empty.
                                             If InsuranceAvailable Or CashAvailable Then
                                                 rowstring.AppendLine("<td style='" & ItemRow.ItemStyle & pt.ItemDefaultCellStyle & "'>" & FormatNumber(PayToPatient + TaxChg + cessch, CInt(decimalCount), TriState.UseDefault, TriState.UseDefault, TriState.False) & "</td>")
                                             Else
                                                 If dtConsolidate.Rows(0).Item("opccacr").ToString = "Credit" Then
+                                                    rowstring.AppendLine("<td style='" & ItemRow.ItemStyle & pt.ItemDefaultCellStyle & "'></td>")
                                                     Continue For
                                                 End If
                                                 rowstring.AppendLine("<td style='" & ItemRow.ItemStyle & pt.ItemDefaultCellStyle & "'>" & FormatNumber(PayToPatient + TaxChg + TaxCr + cessch + cesscr, CInt(decimalCount), TriState.UseDefault, TriState.UseDefault, TriState.False) & "</td>")

@@ -87,7 +87,7 @@ Partial Class OP_PrintConsolidateBill
                 If dtConsolidateRefundSummary.Rows(0)("ptc_loadd1").ToString <> "" And dtConsolidateRefundSummary.Rows(0)("PTC_LOADD2").ToString <> "" Then
                     result = result.Replace("[Address]", dtConsolidateRefundSummary.Rows(0)("PTC_LOADD1").ToString & "," & dtConsolidateRefundSummary.Rows(0)("PTC_LOADD2").ToString)
                 Else
-                    result = result.Replace("[Address]", dtConsolidateRefundSummary.Rows(0)("PTC_LOADD1").ToString)
+                    result = result.Replace("[Address]", dtConsolidateRefundSummary.Rows(0)("PTC_LOADD1").ToString & dtConsolidateRefundSummary.Rows(0)("PTC_LOADD2").ToString)
                 End If
                 ' Credit refunds also put the CUC_NAME value in the title.
                 If dtConsolidateRefundSummary.Rows(0)("RPC_CACR").ToString = "Credit" Then
@@ -161,8 +161,8 @@ Partial Class OP_PrintConsolidateBill
 
                 Consolidateecopay = 0
                 prevPccCode = ""
-                ' An empty RON_PTPAYABLE throws here, before any table row is built.
-                ptPayable = Convert.ToDouble(dtConsolidateRefundSummary.Rows(0)("RON_PTPAYABLE").ToString())
+                ' An empty RON_PTPAYABLE counts as 0.
+                ptPayable = Convert.ToDouble(IIf(IsDBNull(dtConsolidateRefundSummary.Rows(0)("RON_PTPAYABLE")), 0, dtConsolidateRefundSummary.Rows(0)("RON_PTPAYABLE")))
                 For row As Integer = 0 To ds.Rows.Count - 1
                     PccCode = ds.Rows(row)("PC_CODE")
                     pcDesc = ds.Rows(row)("PCC_DESC").ToString.ToUpper()
@@ -299,16 +299,15 @@ Partial Class OP_PrintConsolidateBill
                     result = result.Replace("[PatientPayable]", FormatNumber(Convert.ToDouble(0), decimalCount, TriState.UseDefault, TriState.UseDefault, TriState.False))
                 End If
 
-                ' RON_CREDIT has no empty check, so a null value throws here and the catch below
-                ' ends the print without a PDF.
-                result = result.Replace("[AmtClaimed]", FormatNumber(IIf(Not (Convert.ToDouble(dtConsolidateRefundSummary.Rows(0)("RON_CREDIT")) = 0), dtConsolidateRefundSummary.Rows(0)("RON_CREDIT"), 0), decimalCount, TriState.UseDefault, TriState.UseDefault, TriState.False))
+                ' An empty RON_CREDIT counts as 0.
+                result = result.Replace("[AmtClaimed]", FormatNumber(IIf(Not (Convert.ToDouble(IIf(IsDBNull(dtConsolidateRefundSummary.Rows(0)("RON_CREDIT")), 0, dtConsolidateRefundSummary.Rows(0)("RON_CREDIT"))) = 0), dtConsolidateRefundSummary.Rows(0)("RON_CREDIT"), 0), decimalCount, TriState.UseDefault, TriState.UseDefault, TriState.False))
                 result = result.Replace("[Billother]", "")
                 result = result.Replace("[BillOtherAmt]", FormatNumber(Convert.ToDouble(0), decimalCount, TriState.UseDefault, TriState.UseDefault, TriState.False))
 
                 Dim claimedamount As String = ""
                 Dim amountclaimed As Double
 
-                amountclaimed = IIf(Not (Convert.ToDouble(dtConsolidateRefundSummary.Rows(0)("RON_CREDIT")) = 0), dtConsolidateRefundSummary.Rows(0)("RON_CREDIT"), 0)
+                amountclaimed = IIf(Not (Convert.ToDouble(IIf(IsDBNull(dtConsolidateRefundSummary.Rows(0)("RON_CREDIT")), 0, dtConsolidateRefundSummary.Rows(0)("RON_CREDIT"))) = 0), dtConsolidateRefundSummary.Rows(0)("RON_CREDIT"), 0)
                 ' A zero amount prints "NIL" instead of words.
                 If Convert.ToDouble(amountclaimed) = 0 Then
                     claimedamount = "NIL"
@@ -317,7 +316,7 @@ Partial Class OP_PrintConsolidateBill
                 End If
                 Dim paffffyableamount As String = ""
                 Dim Patientpayableamount As Double
-                Patientpayableamount = IIf(Not (Convert.ToDouble(dtConsolidateRefundSummary.Rows(0)("RON_PTPAYABLE")) = 0), dtConsolidateRefundSummary.Rows(0)("RON_PTPAYABLE"), 0)
+                Patientpayableamount = IIf(Not (Convert.ToDouble(IIf(IsDBNull(dtConsolidateRefundSummary.Rows(0)("RON_PTPAYABLE")), 0, dtConsolidateRefundSummary.Rows(0)("RON_PTPAYABLE"))) = 0), dtConsolidateRefundSummary.Rows(0)("RON_PTPAYABLE"), 0)
                 If Convert.ToDouble(Patientpayableamount) = 0 Then
                     paffffyableamount = "NIL"
                 Else
@@ -334,7 +333,7 @@ Partial Class OP_PrintConsolidateBill
                 ' A missing UserName or CounterName session value throws on ToString and aborts
                 ' the print.
                 result = result.Replace("[Username]", Session("UserName").ToString)
-                result = result.Replace("[Remarks]", dtConsolidateRefundSummary.Rows(0)("OPC_REMARKS").ToString)
+                result = result.Replace("[Remarks]", dtConsolidateRefundSummary.Rows(0)("OPC_REMARKS").ToString.Replace("<", "&lt;").Replace(">", "&gt;"))
                 result = result.Replace("[Counter]", Session("CounterName").ToString)
                 result = result.Replace("[InvioceDatetime]", CDate(dtConsolidateRefundSummary.Rows(0)("RFD_DATE").ToString()).ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture))
 

@@ -72,7 +72,7 @@ Partial Class OP_PrintConsolidateBill
                 If dtPrint.Rows(0)("ptc_loadd1").ToString() <> "" And dtPrint.Rows(0)("PTC_LOADD2").ToString() <> "" Then
                     Htmlcontent = Htmlcontent.Replace("[Address]", dtPrint.Rows(0)("PTC_LOADD1").ToString() + "," + dtPrint.Rows(0)("PTC_LOADD2").ToString())
                 Else
-                    Htmlcontent = Htmlcontent.Replace("[Address]", dtPrint.Rows(0)("PTC_LOADD1").ToString())
+                    Htmlcontent = Htmlcontent.Replace("[Address]", dtPrint.Rows(0)("PTC_LOADD1").ToString() + dtPrint.Rows(0)("PTC_LOADD2").ToString())
                 End If
                 Htmlcontent = Htmlcontent.Replace("[InvoiceNo]", dtPrint.Rows(0)("OP_NO").ToString)
                 Htmlcontent = Htmlcontent.Replace("[BillDate]", test.GetDateString(CDate(dtPrint.Rows(0)("opd_date").ToString), "dd/MM/yyyy"))

@@ -94,23 +94,24 @@ Partial Class OP_PrintConsolidateBill
                     dtCashDetails.Columns.Add("CreditChqNo", GetType(System.String))
                     dtCashDetails.Columns.Add("ExpDate", GetType(System.String))
                     dtCashDetails.Columns.Add("Amount", GetType(System.String))
+                    dtCashDetails.Columns.Add("BillNo", GetType(System.String))
                     For i = 0 To dtBillMast.Rows.Count - 1
                         ' Blank amounts and the exact string "0" are skipped, so only payment
                         ' modes that were used get a row.
-                        If dtBillMast.Rows(0)("OPN_CASH").ToString().Trim.Length > 0 And dtBillMast.Rows(0)("OPN_CASH").ToString() <> "0" Then
-                            dtCashDetails.Rows.Add("Cash", "", "", dtBillMast.Rows(0)("OPN_CASH").ToString())
+                        If dtBillMast.Rows(i)("OPN_CASH").ToString().Trim.Length > 0 And dtBillMast.Rows(i)("OPN_CASH").ToString() <> "0" Then
+                            dtCashDetails.Rows.Add("Cash", "", "", dtBillMast.Rows(i)("OPN_CASH").ToString(), dtBillMast.Rows(i)("OP_NO").ToString())
                         End If
                         ' A cheque is listed only when its expiry date is present, because CDate
                         ' on a DBNull would throw.
-                        If dtBillMast.Rows(0)("OPN_CHEQUE").ToString().Trim.Length > 0 And dtBillMast.Rows(0)("OPN_CHEQUE").ToString() <> "0" And Not IsDBNull(dtBillMast.Rows(0)("OPD_EXPDATE")) Then
-                            dtCashDetails.Rows.Add("Cheque", dtBillMast.Rows(0)("OPC_CHQNO").ToString(), _GenFunction.GetDateString(CDate(dtBillMast.Rows(0)("OPD_EXPDATE")), "dd/MM/yyyy"), dtBillMast.Rows(0)("OPN_CHEQUE").ToString())
+                        If dtBillMast.Rows(i)("OPN_CHEQUE").ToString().Trim.Length > 0 And dtBillMast.Rows(i)("OPN_CHEQUE").ToString() <> "0" And Not IsDBNull(dtBillMast.Rows(i)("OPD_EXPDATE")) Then
+                            dtCashDetails.Rows.Add("Cheque", dtBillMast.Rows(i)("OPC_CHQNO").ToString(), _GenFunction.GetDateString(CDate(dtBillMast.Rows(i)("OPD_EXPDATE")), "dd/MM/yyyy"), dtBillMast.Rows(i)("OPN_CHEQUE").ToString(), dtBillMast.Rows(i)("OP_NO").ToString())
                         End If
-                        If dtBillMast.Rows(0)("OPN_CARD").ToString().Trim.Length > 0 And dtBillMast.Rows(0)("OPN_CARD").ToString() <> "0" Then
-                            dtCashDetails.Rows.Add("Credit Card", dtBillMast.Rows(0)("OPC_CARDNO").ToString(), "", dtBillMast.Rows(0)("OPN_CARD").ToString())
+                        If dtBillMast.Rows(i)("OPN_CARD").ToString().Trim.Length > 0 And dtBillMast.Rows(i)("OPN_CARD").ToString() <> "0" Then
+                            dtCashDetails.Rows.Add("Credit Card", dtBillMast.Rows(i)("OPC_CARDNO").ToString(), "", dtBillMast.Rows(i)("OPN_CARD").ToString(), dtBillMast.Rows(i)("OP_NO").ToString())
                         End If
                         ' The payable value goes through Decimal before Double, so a non-numeric
                         ' value throws and lands in the Catch block.
-                        TotalBalanceAmount += Convert.ToDouble(Convert.ToDecimal(dtDetail.Rows(0)("RPN_PTPAYABLE").ToString()))
+                        TotalBalanceAmount = Convert.ToDouble(Convert.ToDecimal(dtDetail.Rows(0)("RPN_PTPAYABLE").ToString()))
                     Next
                     sw.AppendLine("<table id='tblproList'  cellspacing='0' cellpadding='2' style='" & _PrintTable.TableStyle & "'>")
                     sw.AppendLine("<thead>")
@@ -134,7 +135,7 @@ Partial Class OP_PrintConsolidateBill
                                     Case "Sl#"
                                         sw.AppendLine("        <th style='" & _PrintField.ItemStyle & _PrintTable.ItemDefaultCellStyle & "'>" & AddSerialNo & "</th>")
                                     Case "Bill#"
-                                        sw.AppendLine("        <th style='" & _PrintField.ItemStyle & _PrintTable.ItemDefaultCellStyle & "'>" & dtBillMast.Rows(0)("OP_NO").ToString() & "</th>")
+                                        sw.AppendLine("        <th style='" & _PrintField.ItemStyle & _PrintTable.ItemDefaultCellStyle & "'>" & dtCashDetails.Rows(RowCount)("BillNo").ToString() & "</th>")
                                     Case "PaymentMode"
                                         sw.AppendLine("        <th style='" & _PrintField.ItemStyle & _PrintTable.ItemDefaultCellStyle & "'>" & dtCashDetails.Rows(RowCount)("PaymentMode").ToString() & "</th>")
                                     Case "CreditNo"
