@@ -73,6 +73,7 @@ Partial Class OP_PrintConsolidateBill
         Dim strScheme As String
         Dim TempPatPayAmt As Double
         Dim NewTotalDeduct, NewTotalCoPayment As Double
+        Dim blnCreditColumn As Boolean
         Dim TotalTaxAmt, UnitPricech, UnitPricecr, TaxPer, nmTotDerductable, totalGross, NewTotalGrossPTP, NewTotalPTP, NewTotalTaxAmt, NewTotalTaxch, NewTotalTaxcr As Double
         Dim billtyp As String
         Dim PrintableRow As PrintField
@@ -144,6 +145,8 @@ Partial Class OP_PrintConsolidateBill
                 billtyp = ""
                 strScheme = ""
                 blnPrintCondi = False
+                ' The Credit column shows in OC mode and on credit visits, as its header does.
+                blnCreditColumn = (flag = "OC" Or dtHeader.Rows(0).Item("opccacr").ToString() = "Credit")
                 Pno = 1
                 If dtONE.Rows.Count > 0 Then
                     pl_PrintTable = pl_PrintTableList.GetPrintTable("[InvoiceDetails]")
@@ -311,7 +314,7 @@ Partial Class OP_PrintConsolidateBill
                                                 If (blnVatYN = True) Then
                                                     sbrowDetails.AppendLine("<td style='" & RowItem.ItemStyle & pl_PrintTable.ItemDefaultCellStyle & "'>" & FormatNumber(UnitPriceDeduct, CInt(decimalCount), , , False) & "</td>")
                                                 End If
-                                            ElseIf item = "Credit" And (flag = "OC" Or dtHeader.Rows(0).Item("opccacr").ToString() = "Credit") Then
+                                            ElseIf item = "Credit" And blnCreditColumn Then
                                                 If flag = "OC" Then
                                                     sbrowDetails.AppendLine("<td style='" & RowItem.ItemStyle & pl_PrintTable.ItemDefaultCellStyle & "'>" & FormatNumber(UnitCopayDeduct, CInt(decimalCount), , , False) & "</td>")
                                                 Else
@@ -404,7 +407,7 @@ Partial Class OP_PrintConsolidateBill
                                                 If (blnVatYN = True) Then
                                                     sbrowDetails.AppendLine("<td style='" & RowItem.ItemStyle & pl_PrintTable.ItemDefaultCellStyle & "'>" & FormatNumber(UnitPriceDeduct, CInt(decimalCount), , , False) & "</td>")
                                                 End If
-                                            ElseIf item = "Credit" And (flag = "OC" Or dtHeader.Rows(0).Item("opccacr").ToString() = "Credit") Then
+                                            ElseIf item = "Credit" And blnCreditColumn Then
                                                 If flag = "OC" Then
                                                     sbrowDetails.AppendLine("<td style='" & RowItem.ItemStyle & pl_PrintTable.ItemDefaultCellStyle & "'>" & FormatNumber(UnitCopayDeduct, CInt(decimalCount), , , False) & "</td>")
                                                 Else
@@ -504,7 +507,7 @@ Partial Class OP_PrintConsolidateBill
                                                 sbPckItms.AppendLine("<td style='" & RowItem.ItemStyle & pl_PrintTable.ItemDefaultCellStyle & "'></td>")
                                             End If
                                         ElseIf item = "Credit" Then
-                                            If flag = "OC" Or dtHeader.Rows(0).Item("opccacr").ToString() = "Credit" Then
+                                            If blnCreditColumn Then
                                                 sbPckItms.AppendLine("<td style='" & RowItem.ItemStyle & pl_PrintTable.ItemDefaultCellStyle & "'></td>")
                                             End If
                                         ElseIf item = "Tax%" Then
@@ -562,7 +565,7 @@ Partial Class OP_PrintConsolidateBill
                                             If (blnVatYN = True) Then
                                                 sbrowDetails.AppendLine("<td style='" & RowItem.ItemStyle & pl_PrintTable.ItemDefaultCellStyle & "'>" & FormatNumber(tempDeduct, CInt(decimalCount), , , False) & "</td>")
                                             End If
-                                        ElseIf item = "Credit" And (flag = "OC" Or dtHeader.Rows(0).Item("opccacr").ToString() = "Credit") Then
+                                        ElseIf item = "Credit" And blnCreditColumn Then
                                             ' Outside OC mode, Credit and PatientPay show patient
                                             ' pay plus the charged and credited tax and cess. For
                                             ' example, 100 + 5 + 3 + 1 + 0.5 gives 109.50 with two
@@ -656,7 +659,7 @@ Partial Class OP_PrintConsolidateBill
                                             If (blnVatYN = True) Then
                                                 sbrowDetails.AppendLine("<td style='" & RowItem.ItemStyle & pl_PrintTable.ItemDefaultCellStyle & "'>" & FormatNumber(UnitPriceDeduct, CInt(decimalCount), , , False) & "</td>")
                                             End If
-                                        ElseIf item = "Credit" And (flag = "OC" Or dtHeader.Rows(0).Item("opccacr").ToString() = "Credit") Then
+                                        ElseIf item = "Credit" And blnCreditColumn Then
                                             If flag = "OC" Then
                                                 sbrowDetails.AppendLine("<td style='" & RowItem.ItemStyle & pl_PrintTable.ItemDefaultCellStyle & "'>" & FormatNumber(UnitCopayDeduct, CInt(decimalCount), , , False) & "</td>")
                                             Else

@@ -570,7 +570,7 @@ Partial Class OP_PrintConsolidateBill
                 patientPaywords = ""
                 ' This re-reads the header value. A zero or blank-mapped value prints NIL instead
                 ' of words.
-                PatientPayable = CDbl(IIf(Convert.ToDouble(IIf(IsDBNull(dtHIS.Rows(0).Item("RON_PTPAYABLE")), 0, dtHIS.Rows(0).Item("RON_PTPAYABLE"))) <> 0, dtHIS.Rows(0).Item("RON_PTPAYABLE"), 0))
+                PatientPayable = CDbl(IIf(PatientPayable <> 0, dtHIS.Rows(0).Item("RON_PTPAYABLE"), 0))
                 If Convert.ToDouble(PatientPayable) = 0 Then
                     patientPaywords = "NIL"
                 Else

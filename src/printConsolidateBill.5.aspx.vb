@@ -316,7 +316,7 @@ Partial Class OP_PrintConsolidateBill
                 End If
                 Dim paffffyableamount As String = ""
                 Dim Patientpayableamount As Double
-                Patientpayableamount = IIf(Not (Convert.ToDouble(IIf(IsDBNull(dtConsolidateRefundSummary.Rows(0)("RON_PTPAYABLE")), 0, dtConsolidateRefundSummary.Rows(0)("RON_PTPAYABLE"))) = 0), dtConsolidateRefundSummary.Rows(0)("RON_PTPAYABLE"), 0)
+                Patientpayableamount = IIf(Not (ptPayable = 0), dtConsolidateRefundSummary.Rows(0)("RON_PTPAYABLE"), 0)
                 If Convert.ToDouble(Patientpayableamount) = 0 Then
                     paffffyableamount = "NIL"
                 Else

@@ -109,10 +109,10 @@ Partial Class OP_PrintConsolidateBill
                         If dtBillMast.Rows(i)("OPN_CARD").ToString().Trim.Length > 0 And dtBillMast.Rows(i)("OPN_CARD").ToString() <> "0" Then
                             dtCashDetails.Rows.Add("Credit Card", dtBillMast.Rows(i)("OPC_CARDNO").ToString(), "", dtBillMast.Rows(i)("OPN_CARD").ToString(), dtBillMast.Rows(i)("OP_NO").ToString())
                         End If
-                        ' The payable value goes through Decimal before Double, so a non-numeric
-                        ' value throws and lands in the Catch block.
-                        TotalBalanceAmount = Convert.ToDouble(Convert.ToDecimal(dtDetail.Rows(0)("RPN_PTPAYABLE").ToString()))
                     Next
+                    ' The payable value goes through Decimal before Double, so a non-numeric
+                    ' value throws and lands in the Catch block.
+                    TotalBalanceAmount = Convert.ToDouble(Convert.ToDecimal(dtDetail.Rows(0)("RPN_PTPAYABLE").ToString()))
                     sw.AppendLine("<table id='tblproList'  cellspacing='0' cellpadding='2' style='" & _PrintTable.TableStyle & "'>")
                     sw.AppendLine("<thead>")
                     sw.AppendLine("      <tr style='" & _PrintTable.HeaderRowStyle & "' >")
