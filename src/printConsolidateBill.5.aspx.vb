@@ -299,15 +299,15 @@ Partial Class OP_PrintConsolidateBill
                     result = result.Replace("[PatientPayable]", FormatNumber(Convert.ToDouble(0), decimalCount, TriState.UseDefault, TriState.UseDefault, TriState.False))
                 End If
 
-                ' An empty RON_CREDIT counts as 0.
-                result = result.Replace("[AmtClaimed]", FormatNumber(IIf(Not (Convert.ToDouble(IIf(IsDBNull(dtConsolidateRefundSummary.Rows(0)("RON_CREDIT")), 0, dtConsolidateRefundSummary.Rows(0)("RON_CREDIT"))) = 0), dtConsolidateRefundSummary.Rows(0)("RON_CREDIT"), 0), decimalCount, TriState.UseDefault, TriState.UseDefault, TriState.False))
-                result = result.Replace("[Billother]", "")
-                result = result.Replace("[BillOtherAmt]", FormatNumber(Convert.ToDouble(0), decimalCount, TriState.UseDefault, TriState.UseDefault, TriState.False))
-
                 Dim claimedamount As String = ""
                 Dim amountclaimed As Double
 
+                ' An empty RON_CREDIT counts as 0.
                 amountclaimed = IIf(Not (Convert.ToDouble(IIf(IsDBNull(dtConsolidateRefundSummary.Rows(0)("RON_CREDIT")), 0, dtConsolidateRefundSummary.Rows(0)("RON_CREDIT"))) = 0), dtConsolidateRefundSummary.Rows(0)("RON_CREDIT"), 0)
+                result = result.Replace("[AmtClaimed]", FormatNumber(amountclaimed, decimalCount, TriState.UseDefault, TriState.UseDefault, TriState.False))
+                result = result.Replace("[Billother]", "")
+                result = result.Replace("[BillOtherAmt]", FormatNumber(Convert.ToDouble(0), decimalCount, TriState.UseDefault, TriState.UseDefault, TriState.False))
+
                 ' A zero amount prints "NIL" instead of words.
                 If Convert.ToDouble(amountclaimed) = 0 Then
                     claimedamount = "NIL"
