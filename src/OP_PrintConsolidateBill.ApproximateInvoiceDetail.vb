@@ -29,56 +29,50 @@ Partial Class OP_PrintConsolidateBill
         Dim PrintHTML As String = ""
         Dim GenFxn As GenFunction
         Dim RegBLL As RegistrationBLL
-        Dim sbrowDetails, sbPckItms, sbHTemp As StringBuilder
+        Dim sbrowDetails, sbPckItms As StringBuilder
         Dim blnOtherCashEnabled, blnNonInsuredService As Boolean
         Dim intCatCnt As Integer
-        Dim dtCurr As New DataTable
         GenFxn = New GenFunction
-        Dim ICount As Integer = 0
         Dim OPBILL As New OPBillBLL
         sbrowDetails = New StringBuilder
         sbPckItms = New StringBuilder
-        sbHTemp = New StringBuilder
         RegBLL = New RegistrationBLL
         sbrowDetails.Append("")
         Dim sr As StreamReader
         Dim pl_PrintTable As PrintTable
         Dim pl_PrintTableList As PrintTableList
-        Dim sbInvoice As New StringBuilder
         blnOtherCashEnabled = False
         blnNonInsuredService = False
-        Dim Changee As String
+        Dim CoinNotation As String
         Dim Currancy As String = ""
-        Changee = ""
+        CoinNotation = ""
         pl_PrintTableList = New PrintTableList
         pl_PrintTable = New PrintTable
         intCatCnt = 0
         Dim Vat_Enabled_Flag As String
-        Dim dtMhad As DataTable
+        Dim dtAuthRight As DataTable
         Dim confgFileInfo As FileInfo
         Dim pathConfig As String
         Dim blnVatYN As Boolean
         Dim Pdfgen As PDFGenerator
         Dim tempRp_no As String
         Dim Pno As Integer
-        Dim tempCoPayment, tempCoPayment_Perc, tempCrAmt, tempCess, tempCessch, tempCesscr, tempDeduct, tempDisc, tempDisPerc, totalcessa, newtotalCessch, newtotalCesscr As Double
+        Dim tempCoPayment, tempCrAmt, tempCess, tempCessch, tempCesscr, tempDeduct, tempDisc, tempDisPerc, newtotalCessch As Double
         Dim fileName As String
         Dim blnPrintCondi As Boolean
         Dim tempGrossAmt, GrossPTP, nmTotFeeLess As Double
-        Dim dtONE, dtBeneficiary As DataTable
+        Dim dtONE As DataTable
         Dim UnitCess, UnitCopay, UnitCredit, UnitPriceDeduct, UnitDiscount, Gross, Ngamt, UnitCopayDeduct, totPatPay, UnitTax As Double
-        Dim tempPCC_Desc, tempPCC_Code, BillRemarks, prevPCCode, blankTemp As String
+        Dim tempPCC_Desc, tempPCC_Code, prevPCCode, blankTemp As String
         Dim temp_copayamt, tempPatPay, nmTotRefund, refundTotalCh, refundTotalCr As Double
         Dim dtRefundBillDetails As DataTable
         Dim strScheme As String
         Dim TempPatPayAmt As Double
         Dim NewTotalDeduct, NewTotalCoPayment As Double
         Dim blnCreditColumn As Boolean
-        Dim TotalTaxAmt, UnitPricech, UnitPricecr, TaxPer, nmTotDerductable, totalGross, NewTotalGrossPTP, NewTotalPTP, NewTotalTaxAmt, NewTotalTaxch, NewTotalTaxcr As Double
-        Dim billtyp As String
+        Dim TotalTaxAmt, UnitPricech, UnitPricecr, TaxPer, nmTotDiscount, totalGross, NewTotalGrossPTP, NewTotalTaxAmt As Double
         Dim PrintableRow As PrintField
         Dim i As Integer
-        Dim Alias1, tempPCDesc As String
         Dim RowItem As PrintField
         Dim refundRowCount As Integer
         Dim Cat, item As String
@@ -92,7 +86,7 @@ Partial Class OP_PrintConsolidateBill
             PrintHTML = Server.HtmlDecode(sr.ReadToEnd())
             sr.Close()
             GenFxn.HospitalInformation(PrintHTML, "")
-            dtMhad = RegBLL.Getauthright
+            dtAuthRight = RegBLL.Getauthright
             ' Session("HoCode") must be set; if it is missing, ToString throws and the Catch block
             ' logs the error.
             dtHeader = OPBILL.FillVisitdetails(ptno, HttpContext.Current.Session("HoCode").ToString(), vscslno)
@@ -102,11 +96,11 @@ Partial Class OP_PrintConsolidateBill
             ' columns of the procedure list.
             pl_PrintTableList = GenFxn.GetPrintTable(PrintHTML)
             dtDefaultCurrency = OPBILL.GetCurrencyAsDt
-            ' If no currency row exists, Currancy and Changee stay "" when the amount is written
-            ' in words.
+            ' If no currency row exists, Currancy and CoinNotation stay "" when the amount is
+            ' written in words.
             If dtDefaultCurrency.Rows.Count > 0 Then
                 Currancy = dtDefaultCurrency.Rows(0).Item("CURRANCY") & ""
-                Changee = dtDefaultCurrency.Rows(0).Item("COINNOTATION") & ""
+                CoinNotation = dtDefaultCurrency.Rows(0).Item("COINNOTATION") & ""
             End If
             If dtHeader.Rows.Count > 0 Then
                 PrintHTML = PrintHTML.Replace("[Mh_Code]", Session("HoCode").ToString())
@@ -133,7 +127,6 @@ Partial Class OP_PrintConsolidateBill
                 PrintHTML = PrintHTML.Replace("[PatType]", dtHeader.Rows(0).Item("PTC_DESC").ToString())
                 blankTemp = " "
                 dtONE = New DataTable
-                dtBeneficiary = New DataTable
                 dtRefundBillDetails = New DataTable
 
                 ' A list such as "D1,D2," becomes D1','D2. The trailing comma is removed first so
@@ -142,7 +135,6 @@ Partial Class OP_PrintConsolidateBill
                 DoCode = DoCode.Replace(",", "','")
                 dtONE = OPBILL.GetConsolidatedApproximatePrint(vscslno, DoCode)
 
-                billtyp = ""
                 strScheme = ""
                 blnPrintCondi = False
                 ' The Credit column shows in OC mode and on credit visits, as its header does.
@@ -241,15 +233,12 @@ Partial Class OP_PrintConsolidateBill
                             tempPCC_Desc = IIf(IsDBNull(dtONE.Rows(i).Item("PCC_DESC")), "", dtONE.Rows(i).Item("PCC_DESC"))
                             tempRp_no = IIf(IsDBNull(dtONE.Rows(i).Item("Rp_No")), "", dtONE.Rows(i).Item("Rp_No"))
                             tempDisPerc = IIf(IsDBNull(dtONE.Rows(i).Item("Disper")), 0, dtONE.Rows(i).Item("Disper"))
-                            tempCoPayment_Perc = IIf(IsDBNull(dtONE.Rows(i).Item("Rpn_Copaymentper")), 0, dtONE.Rows(i).Item("Rpn_Copaymentper"))
                             TaxPer = IIf(IsDBNull(dtONE.Rows(i).Item("Taxper")), 0, dtONE.Rows(i).Item("Taxper"))
                             TotalTaxAmt = IIf(IsDBNull(dtONE.Rows(i).Item("Tottax")), 0, dtONE.Rows(i).Item("Tottax"))
                             tempPatPay = IIf(IsDBNull(dtONE.Rows(i).Item("Paypay")), 0, dtONE.Rows(i).Item("Paypay"))
                             temp_copayamt = IIf(IsDBNull(dtONE.Rows(i).Item("Cramt")), 0, dtONE.Rows(i).Item("Cramt"))
                             UnitPricech = IIf(IsDBNull(dtONE.Rows(i).Item("Taxch")), 0, dtONE.Rows(i).Item("Taxch"))
                             UnitPricecr = IIf(IsDBNull(dtONE.Rows(i).Item("Taxcr")), 0, dtONE.Rows(i).Item("Taxcr"))
-                            Alias1 = IIf(IsDBNull(dtONE.Rows(i).Item("PDC_ALIAS")), "", dtONE.Rows(i).Item("PDC_ALIAS"))
-                            tempPCDesc = IIf(IsDBNull(dtONE.Rows(i).Item("PDC_DESC")), "", dtONE.Rows(i).Item("PDC_DESC"))
                             tempCess = IIf(IsDBNull(dtONE.Rows(i).Item("Totcess")), 0, dtONE.Rows(i).Item("Totcess"))
                             tempCessch = IIf(IsDBNull(dtONE.Rows(i).Item("Cessch")), 0, dtONE.Rows(i).Item("Cessch"))
                             tempCesscr = IIf(IsDBNull(dtONE.Rows(i).Item("Cesscr")), 0, dtONE.Rows(i).Item("Cesscr"))
@@ -263,7 +252,6 @@ Partial Class OP_PrintConsolidateBill
                                 GrossPTP = tempGrossAmt - (tempDisc)
                             End If
 
-                            billtyp = IIf(IsDBNull(dtONE.Rows(i).Item("billtype")), "", dtONE.Rows(i).Item("billtype"))
                             strScheme = IIf(IsDBNull(dtONE.Rows(i).Item("rpc_scheme")), "", dtONE.Rows(i).Item("rpc_scheme"))
                             ' blankTemp starts as a single space, so the first row always counts
                             ' as a category change. After that it holds the previous row's
@@ -464,7 +452,6 @@ Partial Class OP_PrintConsolidateBill
                                 UnitPriceDeduct += tempDeduct
                                 UnitTax += TotalTaxAmt
                                 UnitCess += tempCess
-                                BillRemarks = IIf(IsDBNull(dtONE.Rows(i).Item("PC_CODE").ToString()), "", dtONE.Rows(i).Item("PC_CODE").ToString())
                                 totPatPay += TempPatPayAmt
                                 ' The money cells of each package item stay blank. The amounts
                                 ' appear only in the package's summary row.
@@ -606,12 +593,7 @@ Partial Class OP_PrintConsolidateBill
                             NewTotalGrossPTP = NewTotalGrossPTP + GrossPTP
                             totalGross = totalGross + tempGrossAmt
                             NewTotalTaxAmt = NewTotalTaxAmt + TotalTaxAmt
-                            NewTotalTaxch = NewTotalTaxch + UnitPricech
-                            NewTotalTaxcr = NewTotalTaxcr + UnitPricecr
-                            totalcessa = totalcessa + tempCess
                             newtotalCessch = newtotalCessch + tempCessch
-                            newtotalCesscr = newtotalCesscr + tempCesscr
-                            NewTotalPTP = NewTotalPTP + TempPatPayAmt
                             NewTotalDeduct = NewTotalDeduct + tempDeduct
                             NewTotalCoPayment = NewTotalCoPayment + tempCoPayment
                             If ((dtONE.Rows(i).Item("RPC_SCHEME").ToString() <> "Y") And blnOtherCashEnabled = True) Then
@@ -621,9 +603,8 @@ Partial Class OP_PrintConsolidateBill
                                 nmTotFeeLess = nmTotFeeLess + (CDec(GrossPTP) - CDec(IIf(IsDBNull(dtONE.Rows(i).Item("RPN_REFUND")), 0, dtONE.Rows(i).Item("RPN_REFUND"))))
                             End If
                             nmTotRefund = nmTotRefund + (IIf(IsDBNull(dtONE.Rows(i).Item("RPN_REFUND")), 0, dtONE.Rows(i).Item("RPN_REFUND")))
-                            ' Despite its name, this total adds up discounts, and it is printed as
-                            ' [Discount].
-                            nmTotDerductable = nmTotDerductable + CDec(tempDisc)
+                            ' The discounts are printed as [Discount].
+                            nmTotDiscount = nmTotDiscount + CDec(tempDisc)
 
                             ' The current codes are kept so that the next row can detect a change
                             ' of category or package.
@@ -715,22 +696,22 @@ Partial Class OP_PrintConsolidateBill
                 ' prints 850.
                 NewTotalGrossPTP = NewTotalGrossPTP - nmTotRefund
                 PrintHTML = PrintHTML.Replace("[InvoiceDetails]", sbrowDetails.ToString())
-                PrintHTML = PrintHTML.Replace("[GrossAmt]", FormatNumber(CDbl(totalGross), CInt(decimalCount), , , False))
-                PrintHTML = PrintHTML.Replace("[Discount]", FormatNumber(CDbl(nmTotDerductable), CInt(decimalCount), , , False))
-                PrintHTML = PrintHTML.Replace("[Refund]", FormatNumber(CDbl(nmTotRefund), CInt(decimalCount), , , False))
-                PrintHTML = PrintHTML.Replace("[NoninsuredAmt]", FormatNumber(CDbl(nmTotFeeLess), CInt(decimalCount), , , False))
+                PrintHTML = PrintHTML.Replace("[GrossAmt]", FormatNumber(totalGross, CInt(decimalCount), , , False))
+                PrintHTML = PrintHTML.Replace("[Discount]", FormatNumber(nmTotDiscount, CInt(decimalCount), , , False))
+                PrintHTML = PrintHTML.Replace("[Refund]", FormatNumber(nmTotRefund, CInt(decimalCount), , , False))
+                PrintHTML = PrintHTML.Replace("[NoninsuredAmt]", FormatNumber(nmTotFeeLess, CInt(decimalCount), , , False))
                 ' In OC mode the bill-to-other label is filled in and the deduct and co-payment
                 ' amounts print as 0.00 with empty labels.
                 If flag <> "OC" Then
                     PrintHTML = PrintHTML.Replace("[Billother]", "")
                     PrintHTML = PrintHTML.Replace("[BillOtherAmt]", "0.00")
-                    PrintHTML = PrintHTML.Replace("[DeductAmt]", FormatNumber(CDbl(NewTotalDeduct), CInt(decimalCount), , , False))
-                    PrintHTML = PrintHTML.Replace("[CopaymentAmt]", FormatNumber(CDbl(NewTotalCoPayment), CInt(decimalCount), , , False))
+                    PrintHTML = PrintHTML.Replace("[DeductAmt]", FormatNumber(NewTotalDeduct, CInt(decimalCount), , , False))
+                    PrintHTML = PrintHTML.Replace("[CopaymentAmt]", FormatNumber(NewTotalCoPayment, CInt(decimalCount), , , False))
                     PrintHTML = PrintHTML.Replace("[Deduct Amount]", "Deduct Amount")
                     PrintHTML = PrintHTML.Replace("[Co-Payment Amount]", "Co-Payment Amount")
-                    PrintHTML = PrintHTML.Replace("[NetAmt]", FormatNumber(CDbl(NewTotalGrossPTP), CInt(decimalCount), , , False))
-                    PrintHTML = PrintHTML.Replace("[Taxtotal]", FormatNumber(CDbl(NewTotalTaxAmt - (refundTotalCh + refundTotalCr)), CInt(decimalCount), , , False))
-                    PrintHTML = PrintHTML.Replace("[Cesstotal]", FormatNumber(CDbl(newtotalCessch), CInt(decimalCount), , , False))
+                    PrintHTML = PrintHTML.Replace("[NetAmt]", FormatNumber(NewTotalGrossPTP, CInt(decimalCount), , , False))
+                    PrintHTML = PrintHTML.Replace("[Taxtotal]", FormatNumber(NewTotalTaxAmt - (refundTotalCh + refundTotalCr), CInt(decimalCount), , , False))
+                    PrintHTML = PrintHTML.Replace("[Cesstotal]", FormatNumber(newtotalCessch, CInt(decimalCount), , , False))
                 Else
                     PrintHTML = PrintHTML.Replace("[Billother]", "Billed To Other Insurance :")
                     PrintHTML = PrintHTML.Replace("[DeductAmt]", "0.00")
@@ -742,37 +723,37 @@ Partial Class OP_PrintConsolidateBill
                 ' The claimed amount is net plus tax minus refunded tax plus charged cess. It is
                 ' rounded to decimalCount so that the figure and the words agree. For example, 900
                 ' + (45 - 5) + 9 = 949.00.
-                TempAmtClaimed = CDbl(FormatNumber(CDbl(NewTotalGrossPTP + (NewTotalTaxAmt - (refundTotalCh + refundTotalCr)) + newtotalCessch), CInt(decimalCount), , , False))
+                TempAmtClaimed = CDbl(FormatNumber(NewTotalGrossPTP + (NewTotalTaxAmt - (refundTotalCh + refundTotalCr)) + newtotalCessch, CInt(decimalCount), , , False))
                 ' strScheme holds the rpc_scheme of the last row processed, and it decides whether
                 ' the whole amount is shown as patient payable or as claimed. When no row was
                 ' processed it is "", and the amount is shown as patient payable.
                 If strScheme <> "Y" Then
-                    PrintHTML = PrintHTML.Replace("[PatientPayable]", FormatNumber(CDbl(TempAmtClaimed.ToString), CInt(decimalCount), , , False))
+                    PrintHTML = PrintHTML.Replace("[PatientPayable]", FormatNumber(TempAmtClaimed, CInt(decimalCount), , , False))
                     PrintHTML = PrintHTML.Replace("[AmtClaimed]", "0.00")
 
                     Dim TempNetAmountInWordsValue As Double
 
                     ' The words are built from the absolute value, so a negative payable is
                     ' spelled without its sign while the figure keeps it.
-                    TempNetAmountInWordsValue = Math.Abs(CDbl(TempAmtClaimed))
+                    TempNetAmountInWordsValue = Math.Abs(TempAmtClaimed)
                     Dim strSourceAmtTextAmt As String = ""
                     ' A zero amount is printed as "NIL" and NumberToWords is not called.
-                    If CDbl(TempNetAmountInWordsValue) = 0 Then
+                    If TempNetAmountInWordsValue = 0 Then
                         strSourceAmtTextAmt = "NIL"
                     Else
-                        strSourceAmtTextAmt = GenFxn.NumberToWords(TempNetAmountInWordsValue, CInt(decimalCount), Currancy, Changee, "")
+                        strSourceAmtTextAmt = GenFxn.NumberToWords(TempNetAmountInWordsValue, CInt(decimalCount), Currancy, CoinNotation, "")
                     End If
                     PrintHTML = PrintHTML.Replace("[PatientPaywords]", strSourceAmtTextAmt)
                 Else
                     PrintHTML = PrintHTML.Replace("[PatientPayable]", "0.00")
-                    PrintHTML = PrintHTML.Replace("[AmtClaimed]", FormatNumber(CDbl(TempAmtClaimed), CInt(decimalCount), , , False))
+                    PrintHTML = PrintHTML.Replace("[AmtClaimed]", FormatNumber(TempAmtClaimed, CInt(decimalCount), , , False))
                     Dim strClaimedAmtTextAmt As String = ""
                     ' The claimed path also prints "NIL" for zero. It passes the signed amount to
                     ' NumberToWords.
-                    If CDbl(TempAmtClaimed) = 0 Then
+                    If TempAmtClaimed = 0 Then
                         strClaimedAmtTextAmt = "NIL"
                     Else
-                        strClaimedAmtTextAmt = GenFxn.NumberToWords(TempAmtClaimed, CInt(decimalCount), Currancy, Changee, "")
+                        strClaimedAmtTextAmt = GenFxn.NumberToWords(TempAmtClaimed, CInt(decimalCount), Currancy, CoinNotation, "")
                     End If
                     PrintHTML = PrintHTML.Replace("[ClaimedAmtWords]", strClaimedAmtTextAmt)
                 End If
@@ -790,8 +771,6 @@ Partial Class OP_PrintConsolidateBill
 
                 Response.BinaryWrite(Pdfgen.GeneratePdfDocument(True))
 
-                Dim tmessage As String
-                tmessage = Pdfgen.ErrorString
                 ' A generator error is only logged, together with the full HTML. The request
                 ' carries on and the bill is still marked below.
                 If Pdfgen.ErrorString <> "" Then

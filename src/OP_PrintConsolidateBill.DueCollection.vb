@@ -29,21 +29,19 @@ Partial Public Class OP_PrintConsolidateBill
         Dim ObjGenFun As GenFunction
         Dim StrHeader As StringBuilder
         Dim dbBillamt As Double
-        Dim dducDueamt As Double
-        Dim DTMedapp As New DataTable
+        Dim dbDueamt As Double
         ObjGenFun = New GenFunction
-        Dim ints As Integer = 0
-        Dim ObjIPBillRegisterBAL As New OPBillBLL
+        Dim ObjOPBillBLL As New OPBillBLL
         StrHeader = New StringBuilder()
         Dim fin As StreamReader
-        Dim line As String
+        Dim CoinNotation As String
         Dim CurrName As String = ""
-        line = ""
+        CoinNotation = ""
         StrHeader.Append("")
-        Dim tDBollamt As Double = 0.0
+        Dim tBillAmt As Double = 0.0
         Dim tDueAmt As Double = 0.0
         Dim dbPaidamt As Double = 0.0
-        Dim TdbPaidamt As Double = 0.0
+        Dim tPaidAmt As Double = 0.0
 
 
         Try
@@ -57,11 +55,11 @@ Partial Public Class OP_PrintConsolidateBill
             StrBillData = Server.HtmlDecode(fin.ReadToEnd())
             fin.Close()
             ObjGenFun.HospitalInformation(StrBillData, "")
-            DetailsData = ObjIPBillRegisterBAL.GetConsolidatedPrintPatient(opcSlno, "")
-            dtcurrency = ObjIPBillRegisterBAL.GetCurrencyAsDt
+            DetailsData = ObjOPBillBLL.GetConsolidatedPrintPatient(opcSlno, "")
+            dtcurrency = ObjOPBillBLL.GetCurrencyAsDt
             If dtcurrency.Rows.Count > 0 Then
                 CurrName = dtcurrency.Rows(0)("CURRANCY") & ""
-                line = dtcurrency.Rows(0)("COINNOTATION") & ""
+                CoinNotation = dtcurrency.Rows(0)("COINNOTATION") & ""
             End If
 
             ' With no patient row, or no due-bill rows below, nothing is written to the response
@@ -81,7 +79,7 @@ Partial Public Class OP_PrintConsolidateBill
                 ' The header values are already in the template, so the table variable can be
                 ' reused for the bill rows.
                 DetailsData = Nothing
-                DetailsData = ObjIPBillRegisterBAL.GetDueCollectionDetailsForPrint(opcSlno)
+                DetailsData = ObjOPBillBLL.GetDueCollectionDetailsForPrint(opcSlno)
                 If DetailsData.Rows.Count > 0 Then
                     Dim strModule As String
                     StrHeader.AppendLine("<table id='tblproList' cellspacing='0' cellpadding='3' style='repeat-header:yes;width:100%;'>")
@@ -101,14 +99,14 @@ Partial Public Class OP_PrintConsolidateBill
                         ' A null amount becomes an empty string, which Convert.ToDecimal rejects;
                         ' the whole print then ends in the catch block.
                         dbBillamt = Convert.ToDouble(Convert.ToDecimal(DetailsData.Rows(it)("Dbn_Billamt").ToString))
-                        dducDueamt = Convert.ToDouble(Convert.ToDecimal(DetailsData.Rows(it)("Dbn_Dueamt").ToString))
+                        dbDueamt = Convert.ToDouble(Convert.ToDecimal(DetailsData.Rows(it)("Dbn_Dueamt").ToString))
                         dbPaidamt = Convert.ToDouble(Convert.ToDecimal(DetailsData.Rows(it)("Dbn_Collamt").ToString))
 
                         ' Totals accumulate in Double. Rounding to decimalCount digits hides
                         ' binary drift, for example 0.1 + 0.2 prints as 0.30 with two digits.
-                        tDBollamt = tDBollamt + Convert.ToDouble(Convert.ToDecimal(DetailsData.Rows(it)("Dbn_Billamt").ToString))
+                        tBillAmt = tBillAmt + Convert.ToDouble(Convert.ToDecimal(DetailsData.Rows(it)("Dbn_Billamt").ToString))
                         tDueAmt = tDueAmt + Convert.ToDouble(Convert.ToDecimal(DetailsData.Rows(it)("Dbn_Dueamt").ToString))
-                        TdbPaidamt = TdbPaidamt + Convert.ToDouble(Convert.ToDecimal(DetailsData.Rows(it)("Dbn_Collamt").ToString))
+                        tPaidAmt = tPaidAmt + Convert.ToDouble(Convert.ToDecimal(DetailsData.Rows(it)("Dbn_Collamt").ToString))
                         strModule = DetailsData.Rows(it)("Dbc_Module").ToString
                         StrHeader.AppendLine("<tr>")
                         StrHeader.AppendLine("<td style='text-align:Center'>" & it + 1 & "</td>")
@@ -118,7 +116,7 @@ Partial Public Class OP_PrintConsolidateBill
                         ' TriState.False turns off digit grouping, so 1234.5 with two digits
                         ' prints as 1234.50, not 1,234.50.
                         StrHeader.AppendLine("<td style='text-align:right'>" & FormatNumber(dbBillamt, CInt(decimalCount), TriState.UseDefault, TriState.UseDefault, TriState.False) & "</td>")
-                        StrHeader.AppendLine("<td style='text-align:right'>" & FormatNumber(dducDueamt, CInt(decimalCount), TriState.UseDefault, TriState.UseDefault, TriState.False) & "</td>")
+                        StrHeader.AppendLine("<td style='text-align:right'>" & FormatNumber(dbDueamt, CInt(decimalCount), TriState.UseDefault, TriState.UseDefault, TriState.False) & "</td>")
                         StrHeader.AppendLine("<td style='text-align:right'>" & FormatNumber(dbPaidamt, CInt(decimalCount), TriState.UseDefault, TriState.UseDefault, TriState.False) & "</td>")
                         StrHeader.AppendLine("</tr>")
 
@@ -132,9 +130,9 @@ Partial Public Class OP_PrintConsolidateBill
                             StrHeader.AppendLine("<td></td>")
                             StrHeader.AppendLine("<td>Total</td>")
                             StrHeader.AppendLine("<td></td>")
-                            StrHeader.AppendLine("<td style='text-align:right'>" & FormatNumber(tDBollamt, CInt(decimalCount), TriState.UseDefault, TriState.UseDefault, TriState.False) & "</td>")
+                            StrHeader.AppendLine("<td style='text-align:right'>" & FormatNumber(tBillAmt, CInt(decimalCount), TriState.UseDefault, TriState.UseDefault, TriState.False) & "</td>")
                             StrHeader.AppendLine("<td style='text-align:right'>" & FormatNumber(tDueAmt, CInt(decimalCount), TriState.UseDefault, TriState.UseDefault, TriState.False) & "</td>")
-                            StrHeader.AppendLine("<td style='text-align:right'>" & FormatNumber(TdbPaidamt, CInt(decimalCount), TriState.UseDefault, TriState.UseDefault, TriState.False) & "</td>")
+                            StrHeader.AppendLine("<td style='text-align:right'>" & FormatNumber(tPaidAmt, CInt(decimalCount), TriState.UseDefault, TriState.UseDefault, TriState.False) & "</td>")
                             StrHeader.AppendLine("</tr>")
                             StrHeader.AppendLine(" </tbody></table>")
                         End If
@@ -146,7 +144,7 @@ Partial Public Class OP_PrintConsolidateBill
                     StrBillData = StrBillData.Replace("[InvioceDatetime]", ObjGenFun.GetDateString(DateTime.Now, "dd/MM/yyyy hh:mm:ss tt"))
 
                     Dim mypdfgenerator As New PDFGenerator()
-                    DirectCast(mypdfgenerator, PdfGeneratorProperties).SourceHtmlString = StrBillData
+                    mypdfgenerator.SourceHtmlString = StrBillData
                     ' The name carries the time to the second with a two-digit year, so two prints
                     ' in the same second get the same name.
                     Dim Filename As String = "RES_" & System.DateTime.Now.ToString("dd_MM_yy_HH_mm_ss") & ".pdf"
@@ -156,12 +154,11 @@ Partial Public Class OP_PrintConsolidateBill
 
                     ' ErrorString is checked only after the output is written, so a generation
                     ' error is only logged, together with the full HTML that was rendered.
-                    Dim strError1 As String = DirectCast(mypdfgenerator, PdfGeneratorProperties).ErrorString
-                    If DirectCast(mypdfgenerator, PdfGeneratorProperties).ErrorString <> "" Then
-                        ObjGenFun.AddToLogFile("PrintConsolidateBill ; Method Name : " & MethodBase.GetCurrentMethod.Name & ", Exception Name: " + DirectCast(mypdfgenerator, PdfGeneratorProperties).ErrorString, Nothing, "", "")
+                    If mypdfgenerator.ErrorString <> "" Then
+                        ObjGenFun.AddToLogFile("PrintConsolidateBill ; Method Name : " & MethodBase.GetCurrentMethod.Name & ", Exception Name: " + mypdfgenerator.ErrorString, Nothing, "", "")
                         ObjGenFun.AddToLogFile("PrintConsolidateBill ; Method Name : " & MethodBase.GetCurrentMethod.Name & ", Html Content: " & StrBillData, Nothing, "", "")
                     End If
-                    DirectCast(mypdfgenerator, PdfGeneratorProperties).DebugMode = False
+                    mypdfgenerator.DebugMode = False
                 End If
             End If
         Catch excp As Exception

@@ -9,14 +9,14 @@ Partial Class OP_PrintConsolidateBill
     Private Sub PrintSummaryInvoice(ByVal opcslno As String, Optional ByVal flag As String = "")
         Dim DtCurr As DataTable
         Dim Htmlcontent As String = ""
-        Dim test As New GenFunction
-        Dim HosAdvance As Boolean
-        Dim ptadvance As Double = 0
-        Dim InvoiceType As Boolean
+        Dim GenFun As New GenFunction
+        Dim HasInsurance As Boolean
+        Dim notInsuredAmt As Double = 0
+        Dim HasScheme As Boolean
         Dim PtPayable As Double = 0
-        Dim ncAmount As Double = 0
-        Dim bl As New OPBillBLL
-        Dim bl1 As New RegistrationBLL
+        Dim claimedAmount As Double = 0
+        Dim opBillBll As New OPBillBLL
+        Dim regBll As New RegistrationBLL
         Dim tblsb As New StringBuilder
         tblsb.Append("")
         Dim dtPrint As New DataTable
@@ -35,20 +35,20 @@ Partial Class OP_PrintConsolidateBill
 
 
             ''Hospital Info
-            test.HospitalInformation(Htmlcontent, "")
-            Dim dtmenuright As DataTable = bl1.Getauthright()
+            GenFun.HospitalInformation(Htmlcontent, "")
+            Dim dtmenuright As DataTable = regBll.Getauthright()
 
             ' Every row belongs to the same consolidated bill. Header, totals and insurance fields
             ' are read from row 0 only, and each row becomes one line item.
-            dtPrint = bl.GetConsolidatedPrintPatient(opcslno, flag)
+            dtPrint = opBillBll.GetConsolidatedPrintPatient(opcslno, flag)
             ' A missing HoCode session value makes ToString throw, which ends in the Catch without
             ' output.
-            OpVatEnabled = bl.GetVatEnabledFlag(HttpContext.Current.Session("HoCode").ToString())
+            OpVatEnabled = opBillBll.GetVatEnabledFlag(HttpContext.Current.Session("HoCode").ToString())
             Dim prtTableCollection As New PrintTableList
             Dim prtdatatable As New PrintTable
-            prtTableCollection = test.GetPrintTable(Htmlcontent)
+            prtTableCollection = GenFun.GetPrintTable(Htmlcontent)
             prtdatatable = prtTableCollection.GetPrintTable("[InvoiceDetails]")
-            DtCurr = bl.GetCurrencyAsDt
+            DtCurr = opBillBll.GetCurrencyAsDt
             Dim decCurr As String = ""
             Dim coinNotation As String = ""
             If DtCurr.Rows.Count > 0 Then
@@ -59,23 +59,23 @@ Partial Class OP_PrintConsolidateBill
                 ' Both flags are decided from the first row alone and are used later only to
                 ' choose whether non-insured amounts are summed.
                 If Not IsDBNull(dtPrint.Rows(0)("INS_SLNO")) Then
-                    HosAdvance = True
+                    HasInsurance = True
                 End If
                 If Not IsDBNull(dtPrint.Rows(0)("SC_CODE")) Then
-                    InvoiceType = True
+                    HasScheme = True
                 End If
                 Htmlcontent = Htmlcontent.Replace("[Mh_Code]", Session("HoCode").ToString())
                 Htmlcontent = Htmlcontent.Replace("[PatientNo]", dtPrint.Rows(0)("PT_NO").ToString)
                 Htmlcontent = Htmlcontent.Replace("[PatientName]", dtPrint.Rows(0)("PTC_NAME").ToString)
                 Htmlcontent = Htmlcontent.Replace("[Age/Sex]", dtPrint.Rows(0)("Age").ToString)
-                Htmlcontent = Htmlcontent.Replace("[DOB]", test.GetDateString(CDate(dtPrint.Rows(0)("PTD_DOB").ToString), "dd/MM/yyyy"))
+                Htmlcontent = Htmlcontent.Replace("[DOB]", GenFun.GetDateString(CDate(dtPrint.Rows(0)("PTD_DOB").ToString), "dd/MM/yyyy"))
                 If dtPrint.Rows(0)("ptc_loadd1").ToString() <> "" And dtPrint.Rows(0)("PTC_LOADD2").ToString() <> "" Then
                     Htmlcontent = Htmlcontent.Replace("[Address]", dtPrint.Rows(0)("PTC_LOADD1").ToString() + "," + dtPrint.Rows(0)("PTC_LOADD2").ToString())
                 Else
                     Htmlcontent = Htmlcontent.Replace("[Address]", dtPrint.Rows(0)("PTC_LOADD1").ToString() + dtPrint.Rows(0)("PTC_LOADD2").ToString())
                 End If
                 Htmlcontent = Htmlcontent.Replace("[InvoiceNo]", dtPrint.Rows(0)("OP_NO").ToString)
-                Htmlcontent = Htmlcontent.Replace("[BillDate]", test.GetDateString(CDate(dtPrint.Rows(0)("opd_date").ToString), "dd/MM/yyyy"))
+                Htmlcontent = Htmlcontent.Replace("[BillDate]", GenFun.GetDateString(CDate(dtPrint.Rows(0)("opd_date").ToString), "dd/MM/yyyy"))
                 Htmlcontent = Htmlcontent.Replace("[NationalID]", dtPrint.Rows(0)("NATIONALID").ToString)
 
                 hdncurrency.Value = dtPrint.Rows(0)("CURRANCY").ToString
@@ -89,7 +89,7 @@ Partial Class OP_PrintConsolidateBill
                     AllowPrintOriginal = True
                 End If
                 If Not AllowPrintOriginal Then
-                    Dim REPCOUNT As Integer = bl.GetPrintCount(opcslno, "S")
+                    Dim REPCOUNT As Integer = opBillBll.GetPrintCount(opcslno, "S")
                     ' The duplicate mark appears only when GetPrintCount returns more than 1.
                     ' Users holding the ALLOW_ORIGINAL_CONSOLIDATE_PRINT menu right never get the
                     ' mark, however many times they print.
@@ -109,9 +109,9 @@ Partial Class OP_PrintConsolidateBill
                     Htmlcontent = Htmlcontent.Replace("[Paymenttype]", dtPrint.Rows(0)("opccacr").ToString)
 
                 End If
-                Htmlcontent = Htmlcontent.Replace("[InvoiceDate]", test.GetDateString(CDate(dtPrint.Rows(0)("opd_date").ToString), "dd/MM/yyyy"))
-                Htmlcontent = Htmlcontent.Replace("[InvoiceTime]", test.GetDateString(CDate(dtPrint.Rows(0)("OPD_DATE")), "hh:mm:ss tt"))
-                Htmlcontent = Htmlcontent.Replace("[VisitDate]", test.GetDateString(CDate(dtPrint.Rows(0)("visitdate").ToString), "dd/MM/yyyy"))
+                Htmlcontent = Htmlcontent.Replace("[InvoiceDate]", GenFun.GetDateString(CDate(dtPrint.Rows(0)("opd_date").ToString), "dd/MM/yyyy"))
+                Htmlcontent = Htmlcontent.Replace("[InvoiceTime]", GenFun.GetDateString(CDate(dtPrint.Rows(0)("OPD_DATE")), "hh:mm:ss tt"))
+                Htmlcontent = Htmlcontent.Replace("[VisitDate]", GenFun.GetDateString(CDate(dtPrint.Rows(0)("visitdate").ToString), "dd/MM/yyyy"))
                 Htmlcontent = Htmlcontent.Replace("[Doctor]", dtPrint.Rows(0)("DOC_NAME").ToString)
 
                 If dtPrint.Rows(0)("opn_cancel").ToString = "C" Then
@@ -162,8 +162,8 @@ Partial Class OP_PrintConsolidateBill
                 End If
                 Htmlcontent = Htmlcontent.Replace("[InsuranceDetails]", InsuranceDetails.ToString())
                 'Staff Credit
-                Dim dtStaffdetails As String = CType(IIf(IsDBNull(dtPrint.Rows(0)("EmployeeID")), "", dtPrint.Rows(0)("EmployeeID")), String)
-                If dtStaffdetails <> "" Then
+                Dim employeeId As String = CType(IIf(IsDBNull(dtPrint.Rows(0)("EmployeeID")), "", dtPrint.Rows(0)("EmployeeID")), String)
+                If employeeId <> "" Then
                     Htmlcontent = Htmlcontent.Replace("[StaffCredit]", "Employee Name")
                     Htmlcontent = Htmlcontent.Replace("[StaffName]", CType(IIf(IsDBNull(dtPrint.Rows(0)("EmpName")), "", dtPrint.Rows(0)("EmpName")), String))
                 Else
@@ -220,8 +220,8 @@ Partial Class OP_PrintConsolidateBill
                         End If
                     Next
                     tblsb.AppendLine("</tr>")
-                    If HosAdvance = True Or InvoiceType = True Then
-                        ptadvance = ptadvance + Convert.ToDouble(dtPrint.Rows(i)("rpn_notinsured").ToString)
+                    If HasInsurance = True Or HasScheme = True Then
+                        notInsuredAmt = notInsuredAmt + Convert.ToDouble(dtPrint.Rows(i)("rpn_notinsured").ToString)
                     End If
                 Next
                 tblsb.AppendLine("        </tbody></table>")
@@ -231,8 +231,7 @@ Partial Class OP_PrintConsolidateBill
                 If Not IsDBNull(dtPrint.Rows(0)("opn_round")) Then
                     Htmlcontent = Htmlcontent.Replace("[RoundOff]", FormatNumber(Convert.ToDouble(dtPrint.Rows(0)("opn_round").ToString), Convert.ToInt32(decimalCount), , , False))
                 Else
-                    Dim Roundof As Double = 0.0
-                    Htmlcontent = Htmlcontent.Replace("[RoundOff]", FormatNumber(Convert.ToDouble(Roundof), Convert.ToInt32(decimalCount), , , False))
+                    Htmlcontent = Htmlcontent.Replace("[RoundOff]", FormatNumber(0.0, Convert.ToInt32(decimalCount), , , False))
                 End If
 
                 Htmlcontent = Htmlcontent.Replace("[GrossAmt]", FormatNumber(Convert.ToDouble(dtPrint.Rows(0)("opn_gross").ToString), Convert.ToInt32(decimalCount), , , False))
@@ -241,7 +240,7 @@ Partial Class OP_PrintConsolidateBill
                 Htmlcontent = Htmlcontent.Replace("[NetAmt]", FormatNumber(Convert.ToDouble(dtPrint.Rows(0)("opn_netamt").ToString), Convert.ToInt32(decimalCount), , , False))
                 Htmlcontent = Htmlcontent.Replace("[DeductAmt]", FormatNumber(Convert.ToDouble(dtPrint.Rows(0)("RPN_DEDUCT").ToString), Convert.ToInt32(decimalCount), , , False))
                 Htmlcontent = Htmlcontent.Replace("[CopaymentAmt]", FormatNumber(Convert.ToDouble(dtPrint.Rows(0)("RPN_COPAYMENT").ToString), Convert.ToInt32(decimalCount), , , False))
-                Htmlcontent = Htmlcontent.Replace("[NoninsuredAmt]", FormatNumber(Convert.ToDouble(ptadvance), Convert.ToInt32(decimalCount), , , False))
+                Htmlcontent = Htmlcontent.Replace("[NoninsuredAmt]", FormatNumber(notInsuredAmt, Convert.ToInt32(decimalCount), , , False))
                 Htmlcontent = Htmlcontent.Replace("[AmtClaimed]", FormatNumber(Convert.ToDouble(dtPrint.Rows(0)("OPN_cREDIT").ToString), Convert.ToInt32(decimalCount), , , False))
                 Htmlcontent = Htmlcontent.Replace("[LessAdv]", FormatNumber(Convert.ToDouble(dtPrint.Rows(0)("opn_advance").ToString), Convert.ToInt32(decimalCount), , , False))
                 PtPayable = Convert.ToDouble(dtPrint.Rows(0)("RPN_PTPAYABLE").ToString)
@@ -252,10 +251,10 @@ Partial Class OP_PrintConsolidateBill
                 ' while the words describe 150.50.
                 PtPayable = Math.Abs(Convert.ToDouble(dtPrint.Rows(0)("RPN_PTPAYABLE").ToString))
                 ' A zero payable prints NIL instead of calling NumberToWords.
-                If Convert.ToDouble(PtPayable) = 0 Then
+                If PtPayable = 0 Then
                     dInWords = "NIL"
                 Else
-                    dInWords = test.NumberToWords(PtPayable, Convert.ToInt32(decimalCount), decCurr, coinNotation, "")
+                    dInWords = GenFun.NumberToWords(PtPayable, Convert.ToInt32(decimalCount), decCurr, coinNotation, "")
                 End If
 
                 Htmlcontent = Htmlcontent.Replace("[PatientPaywords]", dInWords)
@@ -268,30 +267,30 @@ Partial Class OP_PrintConsolidateBill
                 End If
                 ' The claimed amount in words uses the absolute OPN_CREDIT value, just as the
                 ' payable does above.
-                ncAmount = Math.Abs(Convert.ToDouble(dtPrint.Rows(0)("OPN_cREDIT").ToString))
-                Dim Im As String = ""
-                If Convert.ToDouble(ncAmount) = 0 Then
-                    Im = "NIL"
+                claimedAmount = Math.Abs(Convert.ToDouble(dtPrint.Rows(0)("OPN_cREDIT").ToString))
+                Dim claimedAmtWords As String = ""
+                If claimedAmount = 0 Then
+                    claimedAmtWords = "NIL"
                 Else
-                    Im = test.NumberToWords(ncAmount, Convert.ToInt32(decimalCount), decCurr, coinNotation, "")
+                    claimedAmtWords = GenFun.NumberToWords(claimedAmount, Convert.ToInt32(decimalCount), decCurr, coinNotation, "")
                 End If
 
-                Htmlcontent = Htmlcontent.Replace("[ClaimedAmtWords]", Im)
+                Htmlcontent = Htmlcontent.Replace("[ClaimedAmtWords]", claimedAmtWords)
 
                 Htmlcontent = Htmlcontent.Replace("[Counter]", dtPrint.Rows(0)("CNC_DESC").ToString)
 
                 Htmlcontent = Htmlcontent.Replace("[Username]", dtPrint.Rows(0)("USC_NAME").ToString)
                 ' This stamp is the current local time of the print, not the bill time used for
                 ' [InvoiceDate].
-                Htmlcontent = Htmlcontent.Replace("[InvioceDatetime]", test.GetLocalTime(Date.Now, "dd/MM/yyyy hh:mm:ss tt"))
+                Htmlcontent = Htmlcontent.Replace("[InvioceDatetime]", GenFun.GetLocalTime(Date.Now, "dd/MM/yyyy hh:mm:ss tt"))
                 Htmlcontent = Htmlcontent.Replace("[Remarks]", dtPrint.Rows(0)("opc_desc").ToString)
                 ' The split is looked up only when the template carries the PaymentSplit comment
                 ' marker. Without it, both split placeholders are cleared.
                 If Htmlcontent.IndexOf("<!--[PaymentSplit]-->") > 0 Then
-                    Dim COL1 As String = ""
+                    Dim PaySplit As String = ""
                     Dim dtSplitup As New DataTable
                     Dim Tblpayslitup As String = ""
-                    dtSplitup = bl.GetPaymentModewiseAmount(opcslno)
+                    dtSplitup = opBillBll.GetPaymentModewiseAmount(opcslno)
 
                     If dtSplitup.Rows.Count > 0 Then
                         ' VB's And binds tighter than Or, so the second group reads cash > 0 Or
@@ -310,9 +309,9 @@ Partial Class OP_PrintConsolidateBill
                                 ' elsewhere.
                                 Tblpayslitup = Tblpayslitup + "<td>" + FormatNumber(Val(dtSplitup.Rows(0)("cash").ToString), Convert.ToInt32(decimalCount), , , TriState.UseDefault) + "</td>"
                                 Tblpayslitup = Tblpayslitup + "</tr>"
-                                ' COL1 collects the shown modes as a comma-separated list, such as
+                                ' PaySplit collects the shown modes as a comma-separated list, such as
                                 ' "Cash,<pay type>", and feeds [PaySplit].
-                                COL1 = COL1 + "Cash"
+                                PaySplit = PaySplit + "Cash"
                             End If
                             If dtSplitup.Rows(0)("BP_code").ToString <> "" Then
                                 If (Val(dtSplitup.Rows(0)("Bank").ToString) + Val(dtSplitup.Rows(0)("credit").ToString) + Val(dtSplitup.Rows(0)("cheque").ToString)) > 0 Then
@@ -323,10 +322,10 @@ Partial Class OP_PrintConsolidateBill
                                     Tblpayslitup = Tblpayslitup + "<td>" & IIf(dtSplitup.Rows(0)("BKC_DESC").ToString = "", dtSplitup.Rows(0)("BPC_PAYTYPES").ToString, dtSplitup.Rows(0)("BKC_DESC").ToString) & "</td>"
                                     Tblpayslitup = Tblpayslitup + "<td>" + FormatNumber(Val(dtSplitup.Rows(0)("Bank").ToString) + Val(dtSplitup.Rows(0)("credit").ToString) + Val(dtSplitup.Rows(0)("cheque").ToString), Convert.ToInt32(decimalCount), , , TriState.UseDefault) + "</td>"
                                     Tblpayslitup = Tblpayslitup + "</tr>"
-                                    If COL1 <> "" Then
-                                        COL1 = COL1 + ","
+                                    If PaySplit <> "" Then
+                                        PaySplit = PaySplit + ","
                                     End If
-                                    COL1 = COL1 & IIf(dtSplitup.Rows(0)("BKC_DESC").ToString = "", dtSplitup.Rows(0)("BPC_PAYTYPES").ToString, dtSplitup.Rows(0)("BKC_DESC").ToString)
+                                    PaySplit = PaySplit & IIf(dtSplitup.Rows(0)("BKC_DESC").ToString = "", dtSplitup.Rows(0)("BPC_PAYTYPES").ToString, dtSplitup.Rows(0)("BKC_DESC").ToString)
                                 End If
                             End If
                             If dtSplitup.Rows(0)("OPC_HOSBKCCODE").ToString <> "" And Val(dtSplitup.Rows(0)("card").ToString) > 0 Then
@@ -334,15 +333,15 @@ Partial Class OP_PrintConsolidateBill
                                 Tblpayslitup = Tblpayslitup + "<td>" + dtSplitup.Rows(0)("BPC_PAYTYPES").ToString + "</td>"
                                 Tblpayslitup = Tblpayslitup + "<td>" + FormatNumber(Val(dtSplitup.Rows(0)("card").ToString), Convert.ToInt32(decimalCount), , , TriState.UseDefault) + "</td>"
                                 Tblpayslitup = Tblpayslitup + "</tr>"
-                                If COL1 <> "" Then
-                                    COL1 = COL1 + ","
+                                If PaySplit <> "" Then
+                                    PaySplit = PaySplit + ","
                                 End If
-                                COL1 = COL1 + dtSplitup.Rows(0)("BPC_PAYTYPES").ToString
+                                PaySplit = PaySplit + dtSplitup.Rows(0)("BPC_PAYTYPES").ToString
                             End If
                             Tblpayslitup = Tblpayslitup + "</table>"
                         End If
                         Htmlcontent = Htmlcontent.Replace("[PaySplitTable]", Tblpayslitup)
-                        Htmlcontent = Htmlcontent.Replace("[PaySplit]", COL1)
+                        Htmlcontent = Htmlcontent.Replace("[PaySplit]", PaySplit)
                     Else
                         Htmlcontent = Htmlcontent.Replace("[PaySplitTable]", "")
                         Htmlcontent = Htmlcontent.Replace("[PaySplit]", "")
@@ -362,19 +361,18 @@ Partial Class OP_PrintConsolidateBill
                 Response.AddHeader("content-disposition", "inline;filename=" + OutPutFileName)
 
                 Response.BinaryWrite(mypdfGen.GeneratePdfDocument(True))
-                Dim msg As String = mypdfGen.ErrorString
                 ' The response has already been written at this point, so a generator error is
                 ' only logged, along with the full HTML that was used.
                 If mypdfGen.ErrorString <> "" Then
-                    test.AddToLogFile("PrintConsolidateBill ; Method Name : " & System.Reflection.MethodInfo.GetCurrentMethod().Name & ", Exception Name: " & mypdfGen.ErrorString, Nothing, "", "")
-                    test.AddToLogFile("PrintConsolidateBill ; Method Name : " & System.Reflection.MethodInfo.GetCurrentMethod().Name & ", Html Content: " & Htmlcontent, Nothing, "", "")
+                    GenFun.AddToLogFile("PrintConsolidateBill ; Method Name : " & System.Reflection.MethodInfo.GetCurrentMethod().Name & ", Exception Name: " & mypdfGen.ErrorString, Nothing, "", "")
+                    GenFun.AddToLogFile("PrintConsolidateBill ; Method Name : " & System.Reflection.MethodInfo.GetCurrentMethod().Name & ", Html Content: " & Htmlcontent, Nothing, "", "")
 
                 End If
                 mypdfGen.DebugMode = False
                 ' The print is recorded after the PDF is written, even when ErrorString is not
                 ' empty. An exception anywhere above skips this call, so a failed print never
                 ' raises the count used for the duplicate mark.
-                bl.UpdateBillForPrint(opcslno, "S")
+                opBillBll.UpdateBillForPrint(opcslno, "S")
             Else
                 ' When no bill rows are found, no PDF is sent and no print is recorded.
                 DivNoContent.Visible = True
@@ -383,7 +381,7 @@ Partial Class OP_PrintConsolidateBill
         Catch ex As Exception
             ' Every failure ends here and is only logged, with the request URL; nothing is shown
             ' on the page.
-            test.AddToLogFile("Method : " & System.Reflection.MethodInfo.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl, ex, "", "")
+            GenFun.AddToLogFile("Method : " & System.Reflection.MethodInfo.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl, ex, "", "")
         End Try
 
     End Sub
