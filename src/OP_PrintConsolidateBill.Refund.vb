@@ -12,7 +12,6 @@ Partial Class OP_PrintConsolidateBill
         Dim str As String = ""
         Dim gn As GenFunction
         Dim dtHIS As DataTable = New DataTable
-        Dim dtCash As DataTable
         Dim sb As System.Text.StringBuilder
         Dim colSpancount As Integer
         Dim grossAmt As Double
@@ -21,16 +20,13 @@ Partial Class OP_PrintConsolidateBill
         Dim Deduction As Double
 
         Dim dtinsurance As DataTable = New DataTable
-        Dim totNetAmt As Double
         Dim totinsuredAmt As Double
-        Dim CreditCoPaydedtot As Integer = 0
 
         Dim obj As OPBillBLL
         Dim objRefundBill As OPConsolidateRefundBLL
 
         objRefundBill = New OPConsolidateRefundBLL
         sb = New System.Text.StringBuilder
-        totNetAmt = 0
         Discount = 0
         Deduction = 0
         ' gn is created before the Try because the Catch block logs through it.
@@ -50,12 +46,11 @@ Partial Class OP_PrintConsolidateBill
         table = New PrintTable
         colSpancount = 0
         Dim info As IO.FileInfo
-        Dim html As String
+        Dim htmlPath As String
         Dim oPDFGenerator As Cylaza.Mediware.PdfGenerator.PDFGenerator
         Dim VatEnabled As String
-        Dim dtVat As DataTable
+        Dim dtCurrency As DataTable
         Dim incId As String
-        Dim dv As DataView
         Dim DetailIPAmt As Decimal
         Dim DetailGroAmt As Decimal
         Dim DetailRpnRtDeduct As Decimal
@@ -67,7 +62,6 @@ Partial Class OP_PrintConsolidateBill
         Dim AmtClaimed As Double
         Dim AmtText As String
         Dim patientPaywords As String
-        Dim TotalCopayDeduct As Double
         Dim TaxCR As Double
         Dim TaxCH As Double
         Dim DetailTax As Double
@@ -75,8 +69,8 @@ Partial Class OP_PrintConsolidateBill
             spTitle.InnerText = ""
             ' The template is HTML-decoded as a whole before any placeholder is replaced, so the
             ' values inserted afterwards are not decoded again.
-            html = Server.MapPath("~") + "\Html\"
-            info = New IO.FileInfo(html & "PrintConsolidatedRefundDetail.htm")
+            htmlPath = Server.MapPath("~") + "\Html\"
+            info = New IO.FileInfo(htmlPath & "PrintConsolidatedRefundDetail.htm")
             reader = info.OpenText()
             str = Server.HtmlDecode(reader.ReadToEnd())
             reader.Close()
@@ -85,19 +79,19 @@ Partial Class OP_PrintConsolidateBill
 
             ' The VAT flag is keyed by the session's HoCode, and only "N" is tested against it
             ' later.
-            VatEnabled = obj.GetVatEnabledFlag((Context.Current.Session.Item("HoCode")).ToString())
+            VatEnabled = obj.GetVatEnabledFlag((HttpContext.Current.Session.Item("HoCode")).ToString())
 
             dtHIS = objRefundBill.ConsolidatedRefundDetails(rocslno, flag)
             ' The print table layout is parsed from the template after HospitalInformation has run
             ' on it.
             tables = gn.GetPrintTable(str)
 
-            dtVat = obj.GetCurrencyAsDt
+            dtCurrency = obj.GetCurrencyAsDt
             ' Currency name and coin notation come only from the first row and stay empty when
             ' none is returned. They are used only for the amounts in words.
-            If (dtVat.Rows.Count > 0) Then
-                currencyName = (dtVat.Rows(0).Item("CURRANCY")) & ""
-                currencyNotation = (dtVat.Rows(0).Item("COINNOTATION")) & ""
+            If (dtCurrency.Rows.Count > 0) Then
+                currencyName = (dtCurrency.Rows(0).Item("CURRANCY")) & ""
+                currencyNotation = (dtCurrency.Rows(0).Item("COINNOTATION")) & ""
             End If
             ' With no detail rows nothing is written to the response at all, not even an empty
             ' PDF.
@@ -230,9 +224,6 @@ Partial Class OP_PrintConsolidateBill
                 sb.AppendLine("</tr>")
                 sb.AppendLine("</thead>")
                 sb.AppendLine("<tbody >")
-                dv = New DataView(dtHIS)
-                dtCash = New DataTable
-                dtCash = dv.ToTable(True, "PC_CODE", "PCC_DESC")
 
                 incId = ""
                 Dim PatientPayable As Double = Convert.ToDouble(IIf(IsDBNull(dtHIS.Rows(0).Item("RON_PTPAYABLE")), 0, dtHIS.Rows(0).Item("RON_PTPAYABLE")))
@@ -294,7 +285,6 @@ Partial Class OP_PrintConsolidateBill
                         grossAmt = grossAmt + Convert.ToDecimal(dtHIS.Rows(rowSlno).Item("GROAMT").ToString)
                         Deduction = Deduction + Convert.ToDecimal(dtHIS.Rows(rowSlno).Item("RPN_RTDEDUCT").ToString)
                         Copayment = Copayment + Convert.ToDecimal(dtHIS.Rows(rowSlno).Item("RPN_RTCOPAYMENT").ToString)
-                        totNetAmt = totNetAmt + DetailNtAmt
                         ' Lines with a non-"Y" RPC_SCHEME on a bill carrying an insurance serial
                         ' or a scheme code add their net to totinsuredAmt. The same test marks the
                         ' description with an asterisk, so the starred lines add up to the
@@ -389,7 +379,6 @@ Partial Class OP_PrintConsolidateBill
 
                         Deduction = Deduction + Convert.ToDecimal(dtHIS.Rows(rowSlno).Item("RPN_RTDEDUCT").ToString)
                         Copayment = Copayment + Convert.ToDecimal(dtHIS.Rows(rowSlno).Item("RPN_RTCOPAYMENT").ToString)
-                        totNetAmt = totNetAmt + DetailNtAmt
 
                         If (dtHIS.Rows(0).Item("INS_SLNO").ToString() <> "" Or dtHIS.Rows(0).Item("SC_CODE").ToString() <> "") AndAlso dtHIS.Rows(rowSlno).Item("RPC_SCHEME").ToString() <> "Y" Then
                             totinsuredAmt = totinsuredAmt + Convert.ToDecimal(dtHIS.Rows(rowSlno).Item("RFN_NETAMT").ToString)
@@ -449,7 +438,6 @@ Partial Class OP_PrintConsolidateBill
                     End If
                 Next
                 sb.AppendLine("</tbody></table>")
-                TotalCopayDeduct = Deduction + Copayment + totinsuredAmt
                 If dtHIS.Rows(0).Item("RON_GROSS").ToString() <> "" Then
                     ' IIf evaluates both branches, so the column is converted even when it is
                     ' zero. A non-numeric value throws here.
@@ -597,7 +585,6 @@ Partial Class OP_PrintConsolidateBill
                 Response.ContentType = "application/pdf"
                 Response.AddHeader("content-disposition", "inline;filename=" & fileName)
                 Response.BinaryWrite(oPDFGenerator.GeneratePdfDocument(True))
-                Dim Errmsg As String = oPDFGenerator.ErrorString
                 ' The full HTML is logged with the error so the failing input can be rendered
                 ' again. The response body has already been written by this point.
                 If oPDFGenerator.ErrorString <> "" Then
@@ -611,7 +598,7 @@ Partial Class OP_PrintConsolidateBill
             ' Any failure ends here, including a missing template, a missing session key, or an
             ' empty or null numeric column hitting Convert. The error is logged and the page
             ' returns with no PDF written.
-            gn.AddToLogFile("Method : " & Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & Context.Current.Request.RawUrl, ex, "", "")
+            gn.AddToLogFile("Method : " & Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl, ex, "", "")
 
         End Try
     End Sub

@@ -22,23 +22,15 @@ Partial Class OP_PrintConsolidateBill
         Dim stringBuilder As System.Text.StringBuilder
         Dim Totaldis, Totalgross, Totalrtdeduct, TotalrtCoPayment, totalAvalue As Double
         Dim dtInsurance As New DataTable
-        Dim ConsolidateTotal, Consolidatecopay As Double
-        Dim TaxItemCount As Integer = 0
         Dim ObjOPBill As Cylaza.Mediware.CAS.Domain.OPBillBLL
         Dim ConsolidateRefund As New Cylaza.Mediware.CAS.Domain.OPConsolidateRefundBLL
         ObjOPBill = New Cylaza.Mediware.CAS.Domain.OPBillBLL
         stringBuilder = New System.Text.StringBuilder
-        Dim ConsolidateGrandtotalExcludeCopay As Double
-        Dim ConsolidateMedtotalExcludeCopay As Double
         Dim Consolidateecopay As Double
         GenFun = New GenFunction()
         Dim Readhtml As System.IO.StreamReader
-        ConsolidateGrandtotalExcludeCopay = 0
-        ConsolidateTotal = 0
-        ConsolidateMedtotalExcludeCopay = 0
         Totalrtdeduct = 0
         TotalrtCoPayment = 0
-        Consolidatecopay = 0
         Dim strDefaultCurrency As String = ""
         Dim strCoinNotation As String
         Dim dtCurrencyfill As DataTable
@@ -148,12 +140,12 @@ Partial Class OP_PrintConsolidateBill
                 stringBuilder.AppendLine("     </thead>")
                 stringBuilder.AppendLine("     <tbody >")
                 Dim dv As DataView = New DataView(dtConsolidateRefundSummary)
-                Dim ds As New DataTable
+                Dim dtCategories As New DataTable
 
                 ' Distinct (PC_CODE, PCC_DESC) pairs become the table rows, one row per pair. If
                 ' one code carries two descriptions, it gives two rows, and each of them sums
                 ' every line with that code, so the same amounts print twice.
-                ds = dv.ToTable(True, "PC_CODE", "PCC_DESC")
+                dtCategories = dv.ToTable(True, "PC_CODE", "PCC_DESC")
 
                 Dim PccCode, pccCode1, pcDesc As String
                 Dim prevPccCode As String
@@ -163,15 +155,14 @@ Partial Class OP_PrintConsolidateBill
                 prevPccCode = ""
                 ' An empty RON_PTPAYABLE counts as 0.
                 ptPayable = Convert.ToDouble(IIf(IsDBNull(dtConsolidateRefundSummary.Rows(0)("RON_PTPAYABLE")), 0, dtConsolidateRefundSummary.Rows(0)("RON_PTPAYABLE")))
-                For row As Integer = 0 To ds.Rows.Count - 1
-                    PccCode = ds.Rows(row)("PC_CODE")
-                    pcDesc = ds.Rows(row)("PCC_DESC").ToString.ToUpper()
+                For row As Integer = 0 To dtCategories.Rows.Count - 1
+                    PccCode = dtCategories.Rows(row)("PC_CODE")
+                    pcDesc = dtCategories.Rows(row)("PCC_DESC").ToString.ToUpper()
                     ' These per-category totals restart for each table row. The Consolidate* and
                     ' Totalrt* totals keep running across all categories.
                     Totalgross = 0
                     Totaldis = 0
                     totalAvalue = 0
-                    Consolidatecopay = 0
                     Dim totaltax As Double = 0
                     For n As Integer = 0 To dtConsolidateRefundSummary.Rows.Count - 1
                         pccCode1 = dtConsolidateRefundSummary.Rows(n)("PC_CODE")
@@ -187,11 +178,8 @@ Partial Class OP_PrintConsolidateBill
                                 Totaldis = Totaldis + Convert.ToDecimal(dtConsolidateRefundSummary.Rows(n)("RFN_DISAMT").ToString)
                                 Totalgross = Totalgross + Convert.ToDecimal(dtConsolidateRefundSummary.Rows(n)("GROAMT").ToString)
                                 totalAvalue = totalAvalue + Convert.ToDecimal(dtConsolidateRefundSummary.Rows(n)("RFN_NETAMT").ToString)
-                                ConsolidateMedtotalExcludeCopay = ConsolidateMedtotalExcludeCopay + Convert.ToDecimal(dtConsolidateRefundSummary.Rows(n)("RFN_DISAMT").ToString)
-                                ConsolidateTotal = ConsolidateTotal + Convert.ToDecimal(dtConsolidateRefundSummary.Rows(n)("GROAMT").ToString)
                                 Totalrtdeduct = Totalrtdeduct + Convert.ToDecimal(dtConsolidateRefundSummary.Rows(n)("RPN_RTDEDUCT").ToString)
                                 TotalrtCoPayment = TotalrtCoPayment + Convert.ToDecimal(dtConsolidateRefundSummary.Rows(n)("RPN_RTCOPAYMENT").ToString)
-                                ConsolidateGrandtotalExcludeCopay = ConsolidateGrandtotalExcludeCopay + Convert.ToDecimal(dtConsolidateRefundSummary.Rows(n)("RFN_NETAMT").ToString)
                                 ' Insurance is judged once, from the first row, for the whole
                                 ' refund. Only when it is present do the net amounts of lines
                                 ' outside a scheme (RPC_SCHEME other than "Y") count toward the
@@ -210,11 +198,8 @@ Partial Class OP_PrintConsolidateBill
                                 Totaldis = Totaldis + Convert.ToDecimal(dtConsolidateRefundSummary.Rows(n)("RFN_DISAMT").ToString)
                                 Totalgross = Totalgross + Convert.ToDecimal(dtConsolidateRefundSummary.Rows(n)("GROAMT").ToString)
                                 totalAvalue = totalAvalue + Convert.ToDecimal(dtConsolidateRefundSummary.Rows(n)("RFN_NETAMT").ToString)
-                                ConsolidateMedtotalExcludeCopay = ConsolidateMedtotalExcludeCopay + Convert.ToDecimal(dtConsolidateRefundSummary.Rows(n)("RFN_DISAMT").ToString)
-                                ConsolidateTotal = ConsolidateTotal + Convert.ToDecimal(dtConsolidateRefundSummary.Rows(n)("GROAMT").ToString)
                                 Totalrtdeduct = Totalrtdeduct + Convert.ToDecimal(dtConsolidateRefundSummary.Rows(n)("RPN_RTDEDUCT").ToString)
                                 TotalrtCoPayment = TotalrtCoPayment + Convert.ToDecimal(dtConsolidateRefundSummary.Rows(n)("RPN_RTCOPAYMENT").ToString)
-                                ConsolidateGrandtotalExcludeCopay = ConsolidateGrandtotalExcludeCopay + Convert.ToDecimal(dtConsolidateRefundSummary.Rows(n)("RFN_NETAMT").ToString)
                                 If (dtConsolidateRefundSummary.Rows(0)("INS_SLNO").ToString <> "") Or (dtConsolidateRefundSummary.Rows(0)("SC_CODE").ToString <> "") Then
 
 
@@ -256,10 +241,6 @@ Partial Class OP_PrintConsolidateBill
                 Next
                 stringBuilder.AppendLine("</tbody></table>")
 
-                ' The copay is deductible plus copayment plus non-insured amount, e.g. 10 + 20 + 5
-                ' = 35.
-                Consolidatecopay = Totalrtdeduct + TotalrtCoPayment + Consolidateecopay
-                Dim patientpayable As Double = Totalrtdeduct + TotalrtCoPayment + Consolidateecopay
                 If dtConsolidateRefundSummary.Rows(0)("RON_GROSS").ToString <> "" Then
                     result = result.Replace("[GrossAmt]", FormatNumber(IIf(Not (Convert.ToDouble(dtConsolidateRefundSummary.Rows(0)("RON_GROSS")) = 0), dtConsolidateRefundSummary.Rows(0)("RON_GROSS"), 0), decimalCount, TriState.UseDefault, TriState.UseDefault, TriState.False))
                 Else
@@ -299,7 +280,7 @@ Partial Class OP_PrintConsolidateBill
                     result = result.Replace("[PatientPayable]", FormatNumber(Convert.ToDouble(0), decimalCount, TriState.UseDefault, TriState.UseDefault, TriState.False))
                 End If
 
-                Dim claimedamount As String = ""
+                Dim claimedAmountWords As String = ""
                 Dim amountclaimed As Double
 
                 ' An empty RON_CREDIT counts as 0.
@@ -309,21 +290,21 @@ Partial Class OP_PrintConsolidateBill
                 result = result.Replace("[BillOtherAmt]", FormatNumber(Convert.ToDouble(0), decimalCount, TriState.UseDefault, TriState.UseDefault, TriState.False))
 
                 ' A zero amount prints "NIL" instead of words.
-                If Convert.ToDouble(amountclaimed) = 0 Then
-                    claimedamount = "NIL"
+                If amountclaimed = 0 Then
+                    claimedAmountWords = "NIL"
                 Else
-                    claimedamount = GenFun.NumberToWords(amountclaimed, decimalCount, strDefaultCurrency, strCoinNotation, "")
+                    claimedAmountWords = GenFun.NumberToWords(amountclaimed, decimalCount, strDefaultCurrency, strCoinNotation, "")
                 End If
-                Dim paffffyableamount As String = ""
+                Dim patientPayableWords As String = ""
                 Dim Patientpayableamount As Double
                 Patientpayableamount = IIf(Not (ptPayable = 0), dtConsolidateRefundSummary.Rows(0)("RON_PTPAYABLE"), 0)
-                If Convert.ToDouble(Patientpayableamount) = 0 Then
-                    paffffyableamount = "NIL"
+                If Patientpayableamount = 0 Then
+                    patientPayableWords = "NIL"
                 Else
-                    paffffyableamount = GenFun.NumberToWords(Patientpayableamount, decimalCount, strDefaultCurrency, strCoinNotation, "")
+                    patientPayableWords = GenFun.NumberToWords(Patientpayableamount, decimalCount, strDefaultCurrency, strCoinNotation, "")
                 End If
-                result = result.Replace("[ClaimedAmtWords]", claimedamount)
-                result = result.Replace("[PatientPaywords]", paffffyableamount)
+                result = result.Replace("[ClaimedAmtWords]", claimedAmountWords)
+                result = result.Replace("[PatientPaywords]", patientPayableWords)
                 ' The table goes into the "[item List]" token. This is not the "[itemList]" key
                 ' used to read the column layout.
                 result = result.Replace("[item List]", stringBuilder.ToString())
@@ -337,23 +318,22 @@ Partial Class OP_PrintConsolidateBill
                 result = result.Replace("[Counter]", Session("CounterName").ToString)
                 result = result.Replace("[InvioceDatetime]", CDate(dtConsolidateRefundSummary.Rows(0)("RFD_DATE").ToString()).ToString("dd/MM/yyyy", System.Globalization.CultureInfo.InvariantCulture))
 
-                Dim objSys As New Cylaza.Mediware.PdfGenerator.PDFGenerator
-                objSys.SourceHtmlString = result
+                Dim pdfGenerator As New Cylaza.Mediware.PdfGenerator.PDFGenerator
+                pdfGenerator.SourceHtmlString = result
                 ' The file name carries the time to the second, so two prints in the same second
                 ' get the same name.
                 Dim pdfFilename As String = "RES_" & DateTime.Now.ToString("dd_MM_yy_HH_mm_ss") & ".pdf"
                 Response.ContentType = "application/pdf"
                 Response.AddHeader("content-disposition", "inline;filename=" + pdfFilename)
-                Response.BinaryWrite(objSys.GeneratePdfDocument(True))
-                Dim errStr As String = objSys.ErrorString
+                Response.BinaryWrite(pdfGenerator.GeneratePdfDocument(True))
                 ' The error string is read after the PDF output has been written to the response.
                 ' When it is set, the full filled HTML, patient details included, goes to the log
                 ' beside it.
-                If objSys.ErrorString <> "" Then
-                    GenFun.AddToLogFile("PrintConsolidateBill ; Method Name : " + Reflection.MethodBase.GetCurrentMethod().Name + ", Exception Name: " + objSys.ErrorString, Nothing, "", "")
+                If pdfGenerator.ErrorString <> "" Then
+                    GenFun.AddToLogFile("PrintConsolidateBill ; Method Name : " + Reflection.MethodBase.GetCurrentMethod().Name + ", Exception Name: " + pdfGenerator.ErrorString, Nothing, "", "")
                     GenFun.AddToLogFile("PrintConsolidateBill ; Method Name : " + Reflection.MethodBase.GetCurrentMethod().Name + ", Html Content: " + result, Nothing, "", "")
                 End If
-                objSys.DebugMode = False
+                pdfGenerator.DebugMode = False
             End If
 
         Catch ex As Exception
