@@ -14,7 +14,7 @@ Partial Class OP_PrintConsolidateBill
     ''' </summary>
     Private Sub PrintConsolidateBillDetail(ByVal opcslno As String, Optional ByVal flag As String = "")
         Dim dtConsolidate As New DataTable
-        Dim dtChildLegds As DataTable
+        Dim dtCurrency As DataTable
         Dim htmlContent As String = ""
         Dim gn As New GenFunction
         Dim opBillBll As New OPBillBLL
@@ -24,14 +24,14 @@ Partial Class OP_PrintConsolidateBill
         rowstring.Append("")
         Dim Rowstring1 As New StringBuilder
         Dim InsuranceAvailable As Boolean = False
-        Dim CashAvailable As Boolean = False
-        Dim payslitpTran As String = ""
-        Dim strdecimalsep As String = ""
+        Dim SchemeAvailable As Boolean = False
+        Dim currencyName As String = ""
+        Dim coinNotation As String = ""
         Dim ptList As New PrintTableList
         Dim pt As New PrintTable
         Dim ColCount As Integer = 0
 
-        Dim roundoffFlag As String
+        Dim VatEnabled As String
         Dim dtAuthRight As DataTable
         Dim stream As StreamReader
         Dim dir As String
@@ -40,14 +40,12 @@ Partial Class OP_PrintConsolidateBill
         Dim rp_No As String
         Dim rowNum As Integer
         Dim desctype As String
-        Dim pradvanceamt As String
+        Dim employeeId As String
         Dim subtotalwrite As Boolean
-        Dim strcategorycode, strdesc As String
-        Dim ProviderCategory, ProviderCategoryCode, pcCode, cmpcatgstr, tempcaegory As String
-        Dim stringbuilderError As String
+        Dim ProviderCategory, ProviderCategoryCode, cmpcatgstr, tempcategory As String
         Dim getCount As Integer
 
-        Dim opcopay, CoPayper, Gtotalcredit, claiedamt, Totcessamt, cessch, cesscr, CAR_AMT, decamt, discper As Double
+        Dim opcopay, Gtotalcredit, claimedamt, Totcessamt, cessch, cesscr, CAR_AMT, decamt, discper As Double
         Dim pctotalcess, pctotalcessch, pctotalcesscr As Double
         Dim gettotamt, totalcilamt, Activeptcreditandcopaydedu As Double
         Dim Gtotalcess, Gtotalcopay, Gtotalpaytptc, gtotaldeduct, totdiscount, Gtotal, Gtotaltobe, Gtotalpaytptd, Gtotaltax As Double
@@ -88,14 +86,14 @@ Partial Class OP_PrintConsolidateBill
 
             ' Session("HoCode") must be set. ToString on a missing value throws, and the whole
             ' print ends in the catch block.
-            roundoffFlag = opBillBll.GetVatEnabledFlag(System.Web.HttpContext.Current.Session("HoCode").ToString())
+            VatEnabled = opBillBll.GetVatEnabledFlag(System.Web.HttpContext.Current.Session("HoCode").ToString())
             ptList = gn.GetPrintTable(htmlContent)
-            dtChildLegds = opBillBll.GetCurrencyAsDt()
+            dtCurrency = opBillBll.GetCurrencyAsDt()
 
             ' With no currency row, both values stay empty strings when passed to NumberToWords.
-            If dtChildLegds.Rows.Count > 0 Then
-                payslitpTran = dtChildLegds.Rows(0).Item("CURRANCY") & ""
-                strdecimalsep = dtChildLegds.Rows(0).Item("COINNOTATION") & ""
+            If dtCurrency.Rows.Count > 0 Then
+                currencyName = dtCurrency.Rows(0).Item("CURRANCY") & ""
+                coinNotation = dtCurrency.Rows(0).Item("COINNOTATION") & ""
             End If
 
             ' Every header value below comes from the first consolidated row only. With no rows
@@ -105,14 +103,14 @@ Partial Class OP_PrintConsolidateBill
                     InsuranceAvailable = True
                 End If
                 If IsDBNull(dtConsolidate.Rows(0).Item("SC_CODE")) = False Then
-                    CashAvailable = True
+                    SchemeAvailable = True
                 End If
                 htmlContent = htmlContent.Replace("[Mh_Code]", Session("HoCode").ToString)
                 ' For TC and OC, billByDoc stays False, so the Copay and Deduct columns never
                 ' appear on those prints. Otherwise they appear when the first consolidated row
                 ' has an INS_SLNO or an SC_CODE.
                 If flag <> "TC" And flag <> "OC" Then
-                    If InsuranceAvailable Or CashAvailable Then
+                    If InsuranceAvailable Or SchemeAvailable Then
                         billByDoc = True
                     Else
                         billByDoc = False
@@ -152,10 +150,10 @@ Partial Class OP_PrintConsolidateBill
                 htmlContent = htmlContent.Replace("[Doctor]", dtConsolidate.Rows(0).Item("DOC_NAME").ToString)
                 htmlContent = htmlContent.Replace("[InvoiceType]", dtConsolidate.Rows(0).Item("opccacr").ToString)
                 htmlContent = htmlContent.Replace("[NationalID]", dtConsolidate.Rows(0).Item("NATIONALID").ToString)
-                ' pradvanceamt holds EmployeeID here. A non-empty value shows the employee label
-                ' and name, and otherwise both placeholders are cleared.
-                pradvanceamt = IIf(IsDBNull(dtConsolidate.Rows(0).Item("EmployeeID")) = True, "", dtConsolidate.Rows(0).Item("EmployeeID"))
-                If pradvanceamt <> "" Then
+                ' A non-empty EmployeeID shows the employee label and name, and otherwise both
+                ' placeholders are cleared.
+                employeeId = IIf(IsDBNull(dtConsolidate.Rows(0).Item("EmployeeID")) = True, "", dtConsolidate.Rows(0).Item("EmployeeID"))
+                If employeeId <> "" Then
                     htmlContent = htmlContent.Replace("[StaffCredit]", "Employee Name")
                     htmlContent = htmlContent.Replace("[StaffName]", IIf(IsDBNull(dtConsolidate.Rows(0).Item("EmpName")) = True, "", dtConsolidate.Rows(0).Item("EmpName")))
                 Else
@@ -215,7 +213,7 @@ Partial Class OP_PrintConsolidateBill
                     End If
                     ' Customer Reg. No, taken from Cuc_Gstin, is shown unless GetVatEnabledFlag
                     ' returned "N".
-                    If roundoffFlag <> "N" Then
+                    If VatEnabled <> "N" Then
                         Rowstring1.AppendLine("<td>Customer Reg. No</td>")
                         Rowstring1.AppendLine("<td style='text-align:left;'><b>" & dtConsolidate.Rows(0).Item("Cuc_Gstin").ToString & "</b></td>")
                     Else
@@ -240,10 +238,9 @@ Partial Class OP_PrintConsolidateBill
                 ' Seeded with a single space so the first row's category code differs from it and
                 ' opens a category header. PC_CODE is read through ToString, so a null code
                 ' becomes "" and still differs.
-                tempcaegory = " "
-                Dim dtOpConsolidatedPrint, dtNewsub As DataTable
+                tempcategory = " "
+                Dim dtOpConsolidatedPrint As DataTable
                 dtOpConsolidatedPrint = New DataTable
-                dtNewsub = New DataTable
                 dtOpConsolidatedPrint = opBillBll.GetConsolidatedPrint(opcslno, desctype)
                 subtotalwrite = False
                 rowNum = 1
@@ -359,7 +356,6 @@ Partial Class OP_PrintConsolidateBill
                         ProviderCategory = IIf(IsDBNull(dtOpConsolidatedPrint.Rows(cattempRow).Item("PCC_DESC")), "", dtOpConsolidatedPrint.Rows(cattempRow).Item("PCC_DESC"))
                         rp_No = IIf(IsDBNull(dtOpConsolidatedPrint.Rows(cattempRow).Item("Rp_No")), "", dtOpConsolidatedPrint.Rows(cattempRow).Item("Rp_No"))
                         discper = IIf(IsDBNull(dtOpConsolidatedPrint.Rows(cattempRow).Item("Disper")), 0, dtOpConsolidatedPrint.Rows(cattempRow).Item("Disper"))
-                        CoPayper = IIf(IsDBNull(dtOpConsolidatedPrint.Rows(cattempRow).Item("Rpn_Copaymentper")), 0, dtOpConsolidatedPrint.Rows(cattempRow).Item("Rpn_Copaymentper"))
                         Taxprecentage = IIf(IsDBNull(dtOpConsolidatedPrint.Rows(cattempRow).Item("Taxper")), 0, dtOpConsolidatedPrint.Rows(cattempRow).Item("Taxper"))
                         Tottotaxamt = IIf(IsDBNull(dtOpConsolidatedPrint.Rows(cattempRow).Item("Tottax")), 0, dtOpConsolidatedPrint.Rows(cattempRow).Item("Tottax"))
                         PayToPatient = IIf(IsDBNull(dtOpConsolidatedPrint.Rows(cattempRow).Item("Paypay")), 0, dtOpConsolidatedPrint.Rows(cattempRow).Item("Paypay"))
@@ -368,8 +364,6 @@ Partial Class OP_PrintConsolidateBill
                         Gtotalpaytpt = IIf(IsDBNull(dtOpConsolidatedPrint.Rows(cattempRow).Item("Cramt")), 0, dtOpConsolidatedPrint.Rows(cattempRow).Item("Cramt"))
                         TaxChg = IIf(IsDBNull(dtOpConsolidatedPrint.Rows(cattempRow).Item("Taxch")), 0, dtOpConsolidatedPrint.Rows(cattempRow).Item("Taxch"))
                         TaxCr = IIf(IsDBNull(dtOpConsolidatedPrint.Rows(cattempRow).Item("Taxcr")), 0, dtOpConsolidatedPrint.Rows(cattempRow).Item("Taxcr"))
-                        strcategorycode = IIf(IsDBNull(dtOpConsolidatedPrint.Rows(cattempRow).Item("PDC_ALIAS")), "", dtOpConsolidatedPrint.Rows(cattempRow).Item("PDC_ALIAS"))
-                        strdesc = IIf(IsDBNull(dtOpConsolidatedPrint.Rows(cattempRow).Item("PDC_DESC")), "", dtOpConsolidatedPrint.Rows(cattempRow).Item("PDC_DESC"))
                         Totcessamt = IIf(IsDBNull(dtOpConsolidatedPrint.Rows(cattempRow).Item("Totcess")), 0, dtOpConsolidatedPrint.Rows(cattempRow).Item("Totcess"))
                         cessch = IIf(IsDBNull(dtOpConsolidatedPrint.Rows(cattempRow).Item("Cessch")), 0, dtOpConsolidatedPrint.Rows(cattempRow).Item("Cessch"))
                         cesscr = IIf(IsDBNull(dtOpConsolidatedPrint.Rows(cattempRow).Item("Cesscr")), 0, dtOpConsolidatedPrint.Rows(cattempRow).Item("Cesscr"))
@@ -388,7 +382,7 @@ Partial Class OP_PrintConsolidateBill
                         ' rowstring2. It writes that group's subtotal row, then its item rows,
                         ' then resets the group totals and numbering before the new category
                         ' header is written.
-                        If tempcaegory <> ProviderCategoryCode Then
+                        If tempcategory <> ProviderCategoryCode Then
                             If subtotalwrite And rowstring2.Length > 0 Then
                                 rowstring.AppendLine("<tr style='" & pt.ItemRowStyle & "' >")
                                 For Each TaxcategoryRow In pt.Fields
@@ -566,7 +560,7 @@ Partial Class OP_PrintConsolidateBill
                             ' rowNum is 1 only at the start of a group, that is, on the first row
                             ' or right after a flush.
                             If rowNum = 1 Then
-                                tempcaegory = ProviderCategoryCode
+                                tempcategory = ProviderCategoryCode
                                 cmpcatgstr = rp_No
                             End If
                             ' From the first package row on, pending groups are flushed at
@@ -586,7 +580,6 @@ Partial Class OP_PrintConsolidateBill
                             gtotaldeduct += CAR_AMT
                             Gtotaltax += Tottotaxamt
                             Gtotalcess += Totcessamt
-                            pcCode = IIf(IsDBNull(dtOpConsolidatedPrint.Rows(cattempRow).Item("PC_CODE").ToString), "", dtOpConsolidatedPrint.Rows(cattempRow).Item("PC_CODE").ToString)
 
                             rowstring2.AppendLine("<tr style='" & pt.ItemRowStyle & "' >")
                             For Each TaxcategorymiddleRow In pt.Fields
@@ -678,7 +671,7 @@ Partial Class OP_PrintConsolidateBill
                                             ' The star after an item marks RPC_SCHEME other than
                                             ' "Y", and it appears only on bills with insurance or
                                             ' SC_CODE details.
-                                            If InsuranceAvailable Or CashAvailable Then
+                                            If InsuranceAvailable Or SchemeAvailable Then
                                                 If dtOpConsolidatedPrint.Rows(cattempRow).Item("RPC_SCHEME").ToString <> "Y" Then
                                                     rowstring.AppendLine("<span style='font-weight:bold'>*</span>")
                                                 End If
@@ -712,7 +705,7 @@ Partial Class OP_PrintConsolidateBill
                                                 rowstring.AppendLine("<td style='" & ItemRow.ItemStyle & pt.ItemDefaultCellStyle & "'>" & FormatNumber(Gtotalcredit, CInt(decimalCount), TriState.UseDefault, TriState.UseDefault, TriState.False) & "</td>")
                                             ElseIf flag = "OC" Then
                                                 rowstring.AppendLine("<td style='" & ItemRow.ItemStyle & pt.ItemDefaultCellStyle & "'>" & FormatNumber(CAR_AMT + opcopay, CInt(decimalCount), TriState.UseDefault, TriState.UseDefault, TriState.False) & "</td>")
-                                            ElseIf InsuranceAvailable Or CashAvailable Then
+                                            ElseIf InsuranceAvailable Or SchemeAvailable Then
                                                 If dtConsolidate.Rows(0).Item("opccacr").ToString = "Credit" Then
                                                     rowstring.AppendLine("<td style='" & ItemRow.ItemStyle & pt.ItemDefaultCellStyle & "'>" & FormatNumber(Gtotalpaytpt + TaxCr + cesscr, CInt(decimalCount), TriState.UseDefault, TriState.UseDefault, TriState.False) & "</td>")
                                                 End If
@@ -738,7 +731,7 @@ Partial Class OP_PrintConsolidateBill
                                             ' charged parts only. Without those details the credit
                                             ' parts are added too, and a credit bill leaves its
                                             ' PatientPay cell empty.
-                                            If InsuranceAvailable Or CashAvailable Then
+                                            If InsuranceAvailable Or SchemeAvailable Then
                                                 rowstring.AppendLine("<td style='" & ItemRow.ItemStyle & pt.ItemDefaultCellStyle & "'>" & FormatNumber(PayToPatient + TaxChg + cessch, CInt(decimalCount), TriState.UseDefault, TriState.UseDefault, TriState.False) & "</td>")
                                             Else
                                                 If dtConsolidate.Rows(0).Item("opccacr").ToString = "Credit" Then
@@ -778,7 +771,7 @@ Partial Class OP_PrintConsolidateBill
                         pctotaldeduct += CDec(decamt)
                         ' This row's category and package are stored so the next row can detect a
                         ' change.
-                        tempcaegory = ProviderCategoryCode
+                        tempcategory = ProviderCategoryCode
                         cmpcatgstr = rp_No
                         ' The last row closes any package group still buffered, since no later row
                         ' will trigger a flush. Here the label goes in the Category cell and
@@ -951,22 +944,22 @@ Partial Class OP_PrintConsolidateBill
                 If patientpayableonwords = 0 Then
                     PatientPayable_In_Words = "NIL"
                 Else
-                    PatientPayable_In_Words = gn.NumberToWords(CDec(patientpayableonwords), CInt(decimalCount), payslitpTran, strdecimalsep, "")
+                    PatientPayable_In_Words = gn.NumberToWords(CDec(patientpayableonwords), CInt(decimalCount), currencyName, coinNotation, "")
                 End If
                 htmlContent = htmlContent.Replace("[PatientPaywords]", PatientPayable_In_Words)
                 ' On TC prints the amount in words is OPN_COPAYDED_CREDIT, matching [AmtClaimed]
                 ' on a TC split print. Other prints use OPN_CREDIT.
                 If flag = "TC" Then
-                    claiedamt = Math.Abs(Convert.ToDouble(dtConsolidate.Rows(0).Item("OPN_COPAYDED_CREDIT").ToString))
+                    claimedamt = Math.Abs(Convert.ToDouble(dtConsolidate.Rows(0).Item("OPN_COPAYDED_CREDIT").ToString))
                 Else
-                    claiedamt = Math.Abs(Convert.ToDouble(dtConsolidate.Rows(0).Item("OPN_CREDIT").ToString))
+                    claimedamt = Math.Abs(Convert.ToDouble(dtConsolidate.Rows(0).Item("OPN_CREDIT").ToString))
                 End If
 
                 Dim ClaimedamtOnWords As String = ""
-                If claiedamt = 0 Then
+                If claimedamt = 0 Then
                     ClaimedamtOnWords = "NIL"
                 Else
-                    ClaimedamtOnWords = gn.NumberToWords(CDec(claiedamt), CInt(decimalCount), payslitpTran, strdecimalsep, "")
+                    ClaimedamtOnWords = gn.NumberToWords(CDec(claimedamt), CInt(decimalCount), currencyName, coinNotation, "")
                 End If
 
                 htmlContent = htmlContent.Replace("[ClaimedAmtWords]", ClaimedamtOnWords)
@@ -1062,7 +1055,6 @@ Partial Class OP_PrintConsolidateBill
                 ' The inline disposition has the browser show the PDF rather than save it.
                 Response.AddHeader("content-disposition", "inline;filename=" & strFileName)
                 Response.BinaryWrite(generator.GeneratePdfDocument(True))
-                stringbuilderError = generator.ErrorString
 
                 ' When the generator reports an error, the filled HTML is logged alongside it.
                 If generator.ErrorString <> "" Then

@@ -23,16 +23,13 @@ Partial Class OP_PrintConsolidateBill
         Dim dt As DataTable
         Dim FileStr As String = ""
         Dim _GenFunction As GenFunction
-        Dim _RegBLL As Cylaza.Mediware.CAS.Domain.RegistrationBLL
         Dim sw As StringBuilder
-        Dim PtAmountDescDT As New DataTable
         _GenFunction = New GenFunction
         Dim TotalBalanceAmount As Double
         Dim RowCount As Integer = 0
         Dim _OPBillBLL As New Cylaza.Mediware.CAS.Domain.OPBillBLL
         sw = New StringBuilder
         TotalBalanceAmount = 0
-        _RegBLL = New Cylaza.Mediware.CAS.Domain.RegistrationBLL
         Dim objsw As StreamReader
         Dim _PrintTable As PrintTable
         Dim _PrintTableList As PrintTableList
@@ -42,14 +39,13 @@ Partial Class OP_PrintConsolidateBill
         sw.Append("")
         _PrintTableList = New PrintTableList
         _PrintTable = New PrintTable
-        Dim _ErrorString As String
         Dim i As Integer
         Try
             'Page Setup
             spTitle.InnerText = ""
             ' The template is read from the Html folder under the application root on every call.
-            Dim DirInfo As String = Server.MapPath("~") & "\Html\"
-            Dim FileInfo As New System.IO.FileInfo(DirInfo & "OPRecieptPrint.html")
+            Dim DirPath As String = Server.MapPath("~") & "\Html\"
+            Dim FileInfo As New System.IO.FileInfo(DirPath & "OPRecieptPrint.html")
             objsw = FileInfo.OpenText()
             ' The template is HTML-decoded before the placeholders are replaced, so encoded
             ' placeholder text still matches the literal tokens below.
@@ -155,14 +151,14 @@ Partial Class OP_PrintConsolidateBill
                     sw.AppendLine("     </tbody ></table>")
                 End If
                 FileStr = FileStr.Replace("[Name]", dtDetail.Rows(0)("PTC_NAME").ToString())
-                FileStr = FileStr.Replace("[Amount]", FormatNumber(Convert.ToDouble(TotalBalanceAmount), Convert.ToInt32(decimalCount), TriState.UseDefault, TriState.UseDefault, TriState.False))
+                FileStr = FileStr.Replace("[Amount]", FormatNumber(TotalBalanceAmount, Convert.ToInt32(decimalCount), TriState.UseDefault, TriState.UseDefault, TriState.False))
                 ' When dtBillMast has no rows, sw is still empty, so the placeholder is removed
                 ' and no table is printed.
                 FileStr = FileStr.Replace("[RecieptDetails]", sw.ToString())
                 Dim NumbertoWords As String = ""
                 ' A zero total skips NumberToWords and prints two spaces, so the template field is
                 ' still filled.
-                If Convert.ToDouble(TotalBalanceAmount) = 0 Then
+                If TotalBalanceAmount = 0 Then
                     NumbertoWords = "  "
                 Else
                     NumbertoWords = _GenFunction.NumberToWords(CDec(TotalBalanceAmount), Convert.ToInt32(decimalCount), currencySymbol, CoinNotation, "")
@@ -183,7 +179,6 @@ Partial Class OP_PrintConsolidateBill
                 ' The PDF bytes are written before ErrorString is checked, so a failed render
                 ' still sends whatever GeneratePdfDocument returned.
                 Response.BinaryWrite(_PdfGenerator.GeneratePdfDocument(True))
-                _ErrorString = _PdfGenerator.ErrorString
                 If _PdfGenerator.ErrorString <> "" Then
                     _GenFunction.AddToLogFile("PrintConsolidateBill ; Method Name : " & System.Reflection.MethodBase.GetCurrentMethod().Name & ", Exception Name: " & _PdfGenerator.ErrorString, Nothing, "", "")
                     ' The full HTML is logged with the error so the failed render can be

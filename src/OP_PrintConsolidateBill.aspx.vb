@@ -23,11 +23,10 @@ Partial Public Class OP_PrintConsolidateBill
         Dim objGeneralFunc As New GenFunction
         Try
             Dim hospitaldto As New HospitalDto
-            Dim hospitaBLL As New HospitalBLL
+            Dim hospitalBLL As New HospitalBLL
             Dim Criteria As New Criteria
-            hospitaldto = hospitaBLL.Retrieve(Criteria)(0)
+            hospitaldto = hospitalBLL.Retrieve(Criteria)(0)
             decimalCount = hospitaldto.HospitalDecimal
-            Dim counterName = Session("CounterName")
             If Not IsPostBack Then
 
 
