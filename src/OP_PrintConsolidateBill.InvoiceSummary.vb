@@ -309,8 +309,8 @@ Partial Class OP_PrintConsolidateBill
                                 ' elsewhere.
                                 Tblpayslitup = Tblpayslitup + "<td>" + FormatNumber(Val(dtSplitup.Rows(0)("cash").ToString), Convert.ToInt32(decimalCount), , , TriState.UseDefault) + "</td>"
                                 Tblpayslitup = Tblpayslitup + "</tr>"
-                                ' PaySplit collects the shown modes as a comma-separated list, such as
-                                ' "Cash,<pay type>", and feeds [PaySplit].
+                                ' PaySplit collects the shown modes as a comma-separated list, such
+                                ' as "Cash,<pay type>", and feeds [PaySplit].
                                 PaySplit = PaySplit + "Cash"
                             End If
                             If dtSplitup.Rows(0)("BP_code").ToString <> "" Then

@@ -548,7 +548,7 @@ Partial Class OP_PrintConsolidateBill
 
                 AmtText = ""
                 ' A zero claim prints NIL rather than calling NumberToWords.
-                If Convert.ToDouble(AmtClaimed) = 0 Then
+                If AmtClaimed = 0 Then
                     AmtText = "NIL"
                 Else
                     AmtText = gn.NumberToWords(AmtClaimed, Convert.ToInt32(decimalCount), currencyName, currencyNotation, "")
@@ -556,10 +556,8 @@ Partial Class OP_PrintConsolidateBill
                 End If
 
                 patientPaywords = ""
-                ' This re-reads the header value. A zero or blank-mapped value prints NIL instead
-                ' of words.
-                PatientPayable = CDbl(IIf(PatientPayable <> 0, dtHIS.Rows(0).Item("RON_PTPAYABLE"), 0))
-                If Convert.ToDouble(PatientPayable) = 0 Then
+                ' A zero or blank payable prints NIL instead of words.
+                If PatientPayable = 0 Then
                     patientPaywords = "NIL"
                 Else
                     patientPaywords = gn.NumberToWords(PatientPayable, Convert.ToInt32(decimalCount), currencyName, currencyNotation, "")

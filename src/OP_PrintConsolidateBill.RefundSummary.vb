@@ -297,7 +297,7 @@ Partial Class OP_PrintConsolidateBill
                 End If
                 Dim patientPayableWords As String = ""
                 Dim Patientpayableamount As Double
-                Patientpayableamount = IIf(Not (ptPayable = 0), dtConsolidateRefundSummary.Rows(0)("RON_PTPAYABLE"), 0)
+                Patientpayableamount = ptPayable
                 If Patientpayableamount = 0 Then
                     patientPayableWords = "NIL"
                 Else
